@@ -1,0 +1,4 @@
+Public Class POPAccess
+    Inherits CylaTia.Administration.POPAccess
+
+End Class

@@ -1,0 +1,5 @@
+Public Class POPRetriever
+    Inherits CylaTia.Administration.POPRetriever
+
+
+End Class

@@ -1,0 +1,4 @@
+Public Class Postoffice
+    Inherits CylaTia.Administration.Postoffice
+
+End Class
