@@ -15,7 +15,7 @@ Public Class Banner
         Dim Buffer As String
         Dim Filename As String
 
-        Dim CampaignName As String = Options.GetStringOptionValue("BannerCampaign", Me.Postoffice, Me.Mailbox, "WebMail")
+        Dim CampaignName As String = Administration.Options.GetStringOptionValue("BannerCampaign", Me.Postoffice, Me.Mailbox, "WebMail")
 
         ' When no campaign option is set, the "_default" campaign file is used.
         If CampaignName = "" Then

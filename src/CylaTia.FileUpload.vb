@@ -272,7 +272,7 @@ saveError:
     Public Shared Function WrapFileInRFC822(ByVal Path As String, ByVal FileToWrap As String, ByVal Filename As String, ByVal ContentType As String, ByRef DestinationMAIFileName As String) As Long
 
         ' The encoded name is reused in the Subject and in both name parameters.
-        Filename = ARPDev.TransferEncoding.EncodeMIMEHeader(Filename, "UTF-8", False, False)
+        Filename = PriraTo.TransferEncoding.EncodeMIMEHeader(Filename, "UTF-8", False, False)
 
         ' An empty destination name is replaced by a GUID-based .MAI name and handed back through
         ' the ByRef argument.

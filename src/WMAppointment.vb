@@ -12,7 +12,7 @@ Public Class WMAppointment
 #Region "Members"
 
     Public Function AddAppointment() As Integer
-        Dim oAppointmetType As Global.modCalendar.AppointmentType
+        Dim oAppointmetType As modCalendar.AppointmentType
 
         ' A new ID is a GUID plus ".MAI"; it is copied to MessageID only after the store call.
         oAppointmetType.MessageID = StoreLibrary.getGUID() & ".MAI"
@@ -24,22 +24,22 @@ Public Class WMAppointment
         ' as -60 minutes.
         oAppointmetType.StartDate = ApplyTimeZoneOffsetToDate(CDate(oAppointmetType.StartDate), "", CInt(TimezoneOffset) * -1)
         oAppointmetType.FinishDate = ApplyTimeZoneOffsetToDate(CDate(oAppointmetType.FinishDate), "", CInt(TimezoneOffset) * -1)
-        AddAppointment = Global.modCalendar.AddAppointment(oAppointmetType)
+        AddAppointment = modCalendar.AddAppointment(oAppointmetType)
         MakeFolderDirty(Postoffice, Mailbox, "", "\Calendar")
         MessageID = oAppointmetType.MessageID
     End Function
 
     Public Function RemoveAppointment() As Integer
-        Dim oAppointmetType As Global.modCalendar.AppointmentType
+        Dim oAppointmetType As modCalendar.AppointmentType
         oAppointmetType.MessageID = MessageID
         oAppointmetType.Postoffice = Postoffice
         oAppointmetType.Mailbox = Mailbox
-        RemoveAppointment = Global.modCalendar.RemoveAppointment(oAppointmetType)
+        RemoveAppointment = modCalendar.RemoveAppointment(oAppointmetType)
         MakeFolderDirty(Postoffice, Mailbox, "", "\Calendar")
     End Function
 
     Public Function MoveAppointment(NewStartDate, NewFinishDate) As Integer
-        Dim oAppointmetType As Global.modCalendar.AppointmentType
+        Dim oAppointmetType As modCalendar.AppointmentType
         Dim lResult As Integer
         Dim oAppointmentItem As New CylaTia.Appointments.AppointmentItem
         ' A move is a remove then an add under the same MessageID, and StartDate and FinishDate
@@ -49,12 +49,12 @@ Public Class WMAppointment
         oAppointmetType.MessageID = MessageID
         oAppointmetType.Postoffice = Postoffice
         oAppointmetType.Mailbox = Mailbox
-        Global.modCalendar.RemoveAppointment(oAppointmetType)
+        modCalendar.RemoveAppointment(oAppointmetType)
         StartDate = NewStartDate
         FinishDate = NewFinishDate
         oAppointmetType.StartDate = StartDate
         oAppointmetType.FinishDate = FinishDate
-        Global.modCalendar.AddAppointment(oAppointmetType)
+        modCalendar.AddAppointment(oAppointmetType)
         MakeFolderDirty(Postoffice, Mailbox, "", "\Calendar")
         MoveAppointment = lResult
     End Function

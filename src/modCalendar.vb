@@ -428,7 +428,7 @@ Public Module modCalendar
     'Check if the text is Multibyte charset
     bDataNeedsEncoding = False
     If sHeaderCharset.Length > 0 Then
-      If ARPDev.TransferEncoding.IsMultibyteCharset(sHeaderCharset) Then bDataNeedsEncoding = True
+      If PriraTo.TransferEncoding.IsMultibyteCharset(sHeaderCharset) Then bDataNeedsEncoding = True
     End If
     bDataNeedsEncoding = DataStringNeedsEncoding(sHeader)
 
@@ -453,7 +453,7 @@ Public Module modCalendar
       sEncodeBuf = Text.Encoding.GetEncoding(sHeaderCharset).GetBytes(sHeader)
       If sEncodeBuf.Length > 0 Then
         ' Q encoding writes spaces as "_", and the result is wrapped as "=?charset?Q?...?=".
-        EncodeDataString = "=?" & sHeaderCharset & "?Q?" & Replace(ARPDev.modQuotedPrintable.QuotedPrintableEncode(sEncodeBuf, EncodeCRLF), " ", "_") & "?="
+        EncodeDataString = "=?" & sHeaderCharset & "?Q?" & Replace(PriraTo.modQuotedPrintable.QuotedPrintableEncode(sEncodeBuf, EncodeCRLF), " ", "_") & "?="
       Else
         EncodeDataString = sHeader
       End If

@@ -73,7 +73,7 @@ Public Class Utilities
     End Function
 
     Public Shared Function EncodeJsString(s As String) As String
-        Return ARPDev.TransferEncoding.EncodeJsString(s, """")
+        Return PriraTo.TransferEncoding.EncodeJsString(s, """")
     End Function
 
     Public Function ConvertFileStorageFilename(ByVal filename As String, ByVal path As String, Optional ByVal maxLen As Integer = 64) As String

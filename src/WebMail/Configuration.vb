@@ -74,7 +74,7 @@ Public Module Configuration
   Public Function IsRTL(ByVal sLang As String) As Boolean
     Dim sRTLLanguages As String
 
-    sRTLLanguages = Options.GetOptionString("RTL Languages", "", "", "WebMail")
+    sRTLLanguages = Administration.Options.GetOptionString("RTL Languages", "", "", "WebMail")
     ' Appending a comma to both sides lets the last entry match, case-insensitively. With "he,ar"
     ' the test looks for "ar," in "he,ar,".
     If InStr(sRTLLanguages & ",", sLang & ",", CompareMethod.Text) > 0 Then

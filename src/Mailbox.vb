@@ -1,0 +1,4 @@
+Public Class Mailbox
+    Inherits CylaTia.Administration.Mailbox
+
+End Class

@@ -1,0 +1,69 @@
+' Stand-in for the mail server's .NET API, written from the callers in src/: system options,
+' kept in OPTIONS.TAB of the configuration directory (scope, query, name, value).
+Namespace CylaTia.Administration
+
+    Public Class SystemOption
+        Implements IDisposable
+
+        Public Scope As Long
+        Public Query As String = ""
+        Public ValueName As String = ""
+        Public Value As String = ""
+
+        ' 1 and Value filled when the option exists; else 0 and Value empty.
+        Public Function GetOption() As Long
+            Dim oRow As String() = FindRow("OPTIONS", CStr(Scope), Query, ValueName)
+            If oRow Is Nothing Then
+                Value = ""
+                Return 0
+            End If
+            Value = Col(oRow, 3)
+            Return 1
+        End Function
+
+        Public Shared Function GetSystemOption(ByVal lScope As Long, ByVal sQuery As String, ByVal sName As String, ByVal sDefault As String, ByVal sHost As String, ByVal oSO As SystemOption) As String
+            Using oOption As New SystemOption With {.Scope = lScope, .Query = sQuery, .ValueName = sName}
+                If oOption.GetOption() = 1 Then Return oOption.Value
+            End Using
+            Return sDefault
+        End Function
+
+        Public Shared Function SetSystemOption(ByVal lScope As Long, ByVal sQuery As String, ByVal sName As String, ByVal sValue As String, ByVal sHost As String) As Long
+            Dim oRows As List(Of String()) = ReadRows("OPTIONS")
+            oRows.RemoveAll(Function(r) Matches(r, {CStr(lScope), sQuery, sName}))
+            oRows.Add({CStr(lScope), sQuery, sName, sValue})
+            WriteRows("OPTIONS", oRows)
+            Return 1
+        End Function
+
+        Public Shared Function GetCountryCodeByIPAddress(ByVal sIPAddress As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function CountryIsPermitted(ByVal sCountry As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sService As String) As Long
+            Throw New NotImplementedException()
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    Public Class Options
+        Public Shared Function GetMailboxOption(ByRef oSO As SystemOption, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sName As String, ByVal sDefault As String, ByVal bFlag As Boolean) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GetOptionValue(ByVal sName As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal oDefault As Object, ByVal sApplication As String, ByVal n As Long, ByVal oSO As SystemOption) As Object
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GetStringOptionValue(ByVal sName As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sApplication As String) As String
+            Throw New NotImplementedException()
+        End Function
+
+        Public Shared Function GetOptionString(ByVal sName As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sApplication As String) As String
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+End Namespace
