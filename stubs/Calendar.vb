@@ -46,17 +46,38 @@ Namespace CylaTia.Administration
         End Function
     End Class
 
+    ' A time zone of System.TimeZoneInfo.
     Public Class InteropTimeZoneInfo
-        Public DisplayName As String = ""
+        Public ReadOnly Info As TimeZoneInfo
 
+        Public Sub New(ByVal oInfo As TimeZoneInfo)
+            Info = oInfo
+        End Sub
+
+        Public ReadOnly Property DisplayName As String
+            Get
+                Return Info.DisplayName
+            End Get
+        End Property
+
+        ' The zone's offset from UTC at a date given in UTC or in the zone's own time.
         Public Function GetUtcOffset(ByVal dDate As Date, ByVal Kind As DateTimeKind) As TimeSpan
-            Throw New NotImplementedException()
+            If Kind = DateTimeKind.Utc Then Return Info.GetUtcOffset(DateTime.SpecifyKind(dDate, DateTimeKind.Utc))
+            Return Info.GetUtcOffset(DateTime.SpecifyKind(dDate, DateTimeKind.Unspecified))
         End Function
     End Class
 
     Public Module modTimeZone
+        ' Nothing for an empty or unknown zone id.
         Public Function GetTimeZonebyID(ByVal sID As String) As InteropTimeZoneInfo
-            Throw New NotImplementedException()
+            If String.IsNullOrEmpty(sID) Then Return Nothing
+            Try
+                Return New InteropTimeZoneInfo(TimeZoneInfo.FindSystemTimeZoneById(sID))
+            Catch ex As TimeZoneNotFoundException
+                Return Nothing
+            Catch ex As InvalidTimeZoneException
+                Return Nothing
+            End Try
         End Function
 
         Public Function GenerateVTimeZone(ByVal sID As String, ByVal oInfo As InteropTimeZoneInfo, ByVal nYear As Integer) As String

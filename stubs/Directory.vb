@@ -63,11 +63,20 @@ Namespace CylaTia.Administration
         End Function
 
         Public Function SetTimeZone(ByVal sTimeZone As String) As Long
-            Throw New NotImplementedException()
+            Dim oRows As List(Of String()) = ReadRows("MAILBOXES")
+            Dim oRow As String() = oRows.FirstOrDefault(Function(r) Matches(r, {Postoffice, Mailbox}))
+            If oRow Is Nothing Then Return 0
+            If oRow.Length < 6 Then ReDim Preserve oRow(5) : oRows(oRows.FindIndex(Function(r) Matches(r, {Postoffice, Mailbox}))) = oRow
+            oRow(5) = sTimeZone
+            WriteRows("MAILBOXES", oRows.Select(Function(r) r.Select(Function(c) If(c, "")).ToArray()).ToList())
+            Return 1
         End Function
 
+        ' The minutes to add to the zone's time now to get UTC.
         Public Function GetGMTAdjustment(ByVal sTimeZone As String) As Long
-            Throw New NotImplementedException()
+            Dim oZone As InteropTimeZoneInfo = GetTimeZonebyID(sTimeZone)
+            If oZone Is Nothing Then Return 0
+            Return CLng(-oZone.GetUtcOffset(DateTime.UtcNow, DateTimeKind.Utc).TotalMinutes)
         End Function
     End Class
 
@@ -81,12 +90,21 @@ Namespace CylaTia.Administration
         Public Status As Long = -1
         Public Mailbox As String = ""
 
+        ' The map whose source address is exactly SourceAddress.
         Public Function GetAddressMap() As Long
-            Throw New NotImplementedException()
+            Return Fill(FindRow("ADDRESSMAPS", Nothing, SourceAddress))
         End Function
 
+        ' The first map matching the fields that are set.
         Public Function FindFirstAddressMap() As Long
-            Throw New NotImplementedException()
+            Return Fill(FindRow("ADDRESSMAPS", Key(Account), Key(SourceAddress), Key(DestinationAddress), Key(Scope), Key(Status), Key(Mailbox)))
+        End Function
+
+        Private Function Fill(ByVal oRow As String()) As Long
+            If oRow Is Nothing Then Return 0
+            Account = Col(oRow, 0) : SourceAddress = Col(oRow, 1) : DestinationAddress = Col(oRow, 2)
+            Scope = Col(oRow, 3) : Status = Val(Col(oRow, 4)) : Mailbox = Col(oRow, 5)
+            Return 1
         End Function
     End Class
 
@@ -99,7 +117,10 @@ Namespace CylaTia.Administration
         Public DomainRedirectionStatus As Long = -1
 
         Public Function GetDomain() As Long
-            Throw New NotImplementedException()
+            Dim oRow As String() = FindRow("DOMAINS", DomainName)
+            If oRow Is Nothing Then Return 0
+            Status = Val(Col(oRow, 1)) : AccountName = Col(oRow, 2) : DomainRedirectionStatus = Val(Col(oRow, 3))
+            Return 1
         End Function
     End Class
 
