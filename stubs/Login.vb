@@ -170,12 +170,6 @@ Namespace CylaTia.Administration
         End Function
     End Class
 
-    Public Class Licensing
-        Public Shared Function GetProductVersion(ByVal sHost As String) As Long
-            Throw New NotImplementedException()
-        End Function
-    End Class
-
 End Namespace
 
 Namespace CylaTia.Administration.Web

@@ -48,21 +48,46 @@ Namespace CylaTia.Administration
         End Sub
     End Class
 
+    ' Option reads of an application over OPTIONS.TAB: the mailbox's own option (scope 2), then its
+    ' postoffice's (scope 1), then the application's server-wide option (scope 0, query = the
+    ' application, e.g. "WebMail").
     Public Class Options
+        ' The mailbox's own option, or the default.
         Public Shared Function GetMailboxOption(ByRef oSO As SystemOption, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sName As String, ByVal sDefault As String, ByVal bFlag As Boolean) As String
-            Throw New NotImplementedException()
+            Return SystemOption.GetSystemOption(2, sPostoffice & "/" & sMailbox, sName, sDefault, "", oSO)
         End Function
 
         Public Shared Function GetOptionValue(ByVal sName As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal oDefault As Object, ByVal sApplication As String, ByVal n As Long, ByVal oSO As SystemOption) As Object
-            Throw New NotImplementedException()
+            Dim sValue As String = FindOption(sName, sPostoffice, sMailbox, sApplication)
+            If sValue Is Nothing Then Return oDefault
+            Return sValue
         End Function
 
+        ' "" when no level holds the option.
         Public Shared Function GetStringOptionValue(ByVal sName As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sApplication As String) As String
-            Throw New NotImplementedException()
+            Return If(FindOption(sName, sPostoffice, sMailbox, sApplication), "")
         End Function
 
         Public Shared Function GetOptionString(ByVal sName As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sApplication As String) As String
-            Throw New NotImplementedException()
+            Return If(FindOption(sName, sPostoffice, sMailbox, sApplication), "")
+        End Function
+
+        ' The first level that holds the option; a level is asked only when its names are given.
+        ' Nothing when none holds it.
+        Private Shared Function FindOption(ByVal sName As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sApplication As String) As String
+            Using oOption As New SystemOption With {.ValueName = sName}
+                If Not String.IsNullOrEmpty(sPostoffice) AndAlso Not String.IsNullOrEmpty(sMailbox) Then
+                    oOption.Scope = 2 : oOption.Query = sPostoffice & "/" & sMailbox
+                    If oOption.GetOption() = 1 Then Return oOption.Value
+                End If
+                If Not String.IsNullOrEmpty(sPostoffice) Then
+                    oOption.Scope = 1 : oOption.Query = sPostoffice
+                    If oOption.GetOption() = 1 Then Return oOption.Value
+                End If
+                oOption.Scope = 0 : oOption.Query = If(sApplication, "")
+                If oOption.GetOption() = 1 Then Return oOption.Value
+            End Using
+            Return Nothing
         End Function
     End Class
 
