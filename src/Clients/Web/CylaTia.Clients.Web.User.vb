@@ -130,9 +130,9 @@ Public Class User
     End Sub
 
     Private Shared Function IsWithinFolder(sFolder As String, sTarget As String) As Boolean
-        ' The trailing \ stops a sibling such as WebMail2 from passing as a prefix of WebMail.
-        ' Case is ignored, as in Windows paths.
-        Dim sBase As String = System.IO.Path.GetFullPath(sFolder).TrimEnd("\"c) & "\"
+        ' The trailing separator (\, or / under Mono) stops a sibling such as WebMail2 from passing
+        ' as a prefix of WebMail. Case is ignored, as in Windows paths.
+        Dim sBase As String = System.IO.Path.GetFullPath(sFolder).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
         Return System.IO.Path.GetFullPath(sTarget).StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
     End Function
 End Class
