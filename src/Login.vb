@@ -333,6 +333,7 @@ Public Class Login
                         GenerateLoginKey(sMailboxID, MELogin.Account, True)
                     End If
                 End If
+            End If
 
                 ' Session setup runs only when no key prompt is pending.
                 If Not (oWebLoginResult.bPromptForKey) Then
@@ -437,6 +438,7 @@ Public Class Login
                                               System.Web.Caching.Cache.NoSlidingExpiration, System.Web.Caching.CacheItemPriority.Normal, Nothing)
                                 oWebLoginResult.bReportLoginFailure = False
                             End If
+                            Return True
 
                         Else
                             oWebLoginResult.bReportLoginFailure = True
@@ -469,7 +471,6 @@ Public Class Login
                     End If
                     ClearSession(hc)
                 End If
-            End If
         Else
             ' Wrong credentials, or a password changed during validation. Any description already
             ' set is kept for the log.

@@ -36,12 +36,22 @@ Namespace CylaTia.Administration
             Return 1
         End Function
 
+        ' IPCOUNTRY.TAB: address prefix, country code; the longest prefix of the address wins, "" when
+        ' none.
         Public Shared Function GetCountryCodeByIPAddress(ByVal sIPAddress As String) As String
-            Throw New NotImplementedException()
+            Dim oRow As String() = ReadRows("IPCOUNTRY").Where(Function(r) sIPAddress.StartsWith(Col(r, 0))).OrderByDescending(Function(r) Col(r, 0).Length).FirstOrDefault()
+            If oRow Is Nothing Then Return ""
+            Return Col(oRow, 1)
         End Function
 
+        ' 0 when the postoffice's or the mailbox's option "<service>-DeniedCountries" (country codes
+        ' separated by commas) names the country, else 1.
         Public Shared Function CountryIsPermitted(ByVal sCountry As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sService As String) As Long
-            Throw New NotImplementedException()
+            For Each sDenied As String In {GetSystemOption(1, sPostoffice, sService & "-DeniedCountries", "", "", Nothing),
+                                           GetSystemOption(2, sPostoffice & "/" & sMailbox, sService & "-DeniedCountries", "", "", Nothing)}
+                If sDenied.Split(","c).Any(Function(c) String.Compare(c.Trim(), sCountry, True) = 0) Then Return 0
+            Next
+            Return 1
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose

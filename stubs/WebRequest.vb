@@ -40,8 +40,9 @@ Namespace CylaTia.Administration
             Throw New NotImplementedException()
         End Function
 
+        ' Writes the key as the ME_SID cookie of the response.
         Public Shared Sub SetSessionKey(ByVal oRequest As System.Web.HttpRequest, ByVal oResponse As System.Web.HttpResponse, ByVal sKey As String)
-            Throw New NotImplementedException()
+            oResponse.Cookies.Set(New System.Web.HttpCookie("ME_SID", sKey))
         End Sub
     End Class
 
