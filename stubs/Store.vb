@@ -30,12 +30,15 @@ Namespace CylaTia
     Public Class Store
         ' Records an item added to a folder in the folder's INDEX.TAB (action, file name, time).
         Public Shared Function UpdateIndexCache(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sPassword As String, ByVal sFolder As String, ByVal sAction As String, ByVal sFileName As String, ByVal sExtra As String, ByVal sApplication As String) As Long
-            Throw New NotImplementedException()
+            Dim sPath As String = Common.GetFolderPath(Common.GetPostofficeRoot(sPostoffice), sMailbox, sFolder)
+            If Not Directory.Exists(sPath) Then Return 0
+            File.AppendAllText(sPath & "\INDEX.TAB", sAction & vbTab & sFileName & vbTab & DateTime.UtcNow.ToString("s") & vbCrLf)
+            Return 1
         End Function
 
         Public Class StoreFolders
             Public Function GetPhysicalPath(ByVal sFolder As String, ByVal sMailbox As String, ByVal sPostoffice As String) As String
-                Throw New NotImplementedException()
+                Return Common.GetFolderPath(Common.GetPostofficeRoot(sPostoffice), sMailbox, sFolder)
             End Function
         End Class
 

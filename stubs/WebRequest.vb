@@ -23,21 +23,25 @@ Namespace CylaTia.Administration
         End Structure
 
         Public Class BaseElement
+            ' Opens an answer's BASEELEMENT; the caller writes its content and </BASEELEMENT>.
             Public Shared Function Header(ByVal sName As String, ByVal sType As String, ByVal sAttributes As String) As String
-                Throw New NotImplementedException()
+                Return "<?xml version=""1.0"" encoding=""utf-8""?><BASEELEMENT schema=""" & System.Security.SecurityElement.Escape(sName) & """ method=""" & System.Security.SecurityElement.Escape(sType) & """" & If(String.IsNullOrEmpty(sAttributes), "", " " & sAttributes) & ">"
             End Function
         End Class
 
+        ' A "]]>" in the value is split over two sections.
         Public Shared Function CDATA(ByVal sValue As String) As String
-            Throw New NotImplementedException()
+            Return "<![CDATA[" & If(sValue, "").Replace("]]>", "]]]]><![CDATA[>") & "]]>"
         End Function
 
+        ' Writes a whole XML answer: the result (0 or 1), its description and data.
         Public Shared Sub SendResponse(ByVal oResponse As System.Web.HttpResponse, ByVal Result As RequestResult, ByVal sDescription As String, ByVal sData As String)
-            Throw New NotImplementedException()
+            oResponse.ContentType = "text/xml"
+            oResponse.Write(BaseElement.Header("RESPONSE", "RESULT", "") & "<RESULT>" & CInt(Result) & "</RESULT><DESCRIPTION>" & CDATA(sDescription) & "</DESCRIPTION><DATA>" & CDATA(sData) & "</DATA></BASEELEMENT>")
         End Sub
 
         Public Shared Function SerializeException(ByVal ex As Exception) As String
-            Throw New NotImplementedException()
+            Return BaseElement.Header("EXCEPTION", "RESULT", "") & "<TYPE>" & CDATA(ex.GetType().FullName) & "</TYPE><MESSAGE>" & CDATA(ex.Message) & "</MESSAGE></BASEELEMENT>"
         End Function
 
         Public Shared Sub SetSessionKey(ByVal oRequest As System.Web.HttpRequest, ByVal oResponse As System.Web.HttpResponse, ByVal sKey As String)
