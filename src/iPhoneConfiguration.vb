@@ -313,7 +313,7 @@ Public Class iPhoneConfiguration
                             .Replace("{EmailAddress}", EmailAddress) _
                             .Replace("{Mailbox}", strMailbox) _
                             .Replace("{DisplayName}", strMailbox) _
-                            .Replace("{Password}", Password)
+                            .Replace("{Password}", System.Security.SecurityElement.Escape(Password))
 
                 'Fix issue where XmlDocument is writing values and attributes into DTD which weren't already in DTD
                 strPayload = strPayload.Replace(".dtd""[]><plist version=""1.0"">", ".dtd""><plist version=""1.0"">")

@@ -158,6 +158,7 @@ Public Class Contacts
     End Function
 
     Public Shared Function SetVCARDProperties(ByRef oStoreItem As CylaTia.StoreItem, ByVal ItemID As String, ByRef oDetails As ContactProperties, Optional ByRef sPostoffice As String = "", Optional ByRef sUsername As String = "") As Integer
+        Return SetContactProperties(oStoreItem, ItemID, oDetails, sPostoffice, sUsername)
     End Function
 
     ''' <summary>
@@ -309,6 +310,7 @@ Public Class Contacts
             End If
         Catch ex As Exception
         End Try
+        Return iResult
     End Function
 End Class
 
