@@ -42,19 +42,28 @@ Public Class WMAppointment
         Dim oAppointmetType As modCalendar.AppointmentType
         Dim lResult As Integer
         Dim oAppointmentItem As New CylaTia.Appointments.AppointmentItem
+        Dim oItem As New WMAppointmentItem
         ' A move is a remove then an add under the same MessageID, and StartDate and FinishDate
-        ' hold the shifted values afterwards.
+        ' hold the shifted values afterwards. The remove also deletes the item, so it is read
+        ' first and written back with the new times.
         NewStartDate = ApplyTimeZoneOffsetToDate(CDate(NewStartDate), "", CInt(TimezoneOffset) * -1)
         NewFinishDate = ApplyTimeZoneOffsetToDate(CDate(NewFinishDate), "", CInt(TimezoneOffset) * -1)
         oAppointmetType.MessageID = MessageID
         oAppointmetType.Postoffice = Postoffice
         oAppointmetType.Mailbox = Mailbox
+        oItem.Postoffice = Postoffice
+        oItem.Mailbox = Mailbox
+        oItem.MessageID = MessageID
+        oItem.GetAppointmentItem(MessageID)
         modCalendar.RemoveAppointment(oAppointmetType)
         StartDate = NewStartDate
         FinishDate = NewFinishDate
         oAppointmetType.StartDate = StartDate
         oAppointmetType.FinishDate = FinishDate
-        modCalendar.AddAppointment(oAppointmetType)
+        lResult = modCalendar.AddAppointment(oAppointmetType)
+        oItem.UpdateAppointmentItem()
+        oItem.SetHeader("X-StartTime", CDate(StartDate).ToString("HH:mm dd MMM, yyyy"))
+        oItem.SetHeader("X-FinishTime", CDate(FinishDate).ToString("HH:mm dd MMM, yyyy"))
         MakeFolderDirty(Postoffice, Mailbox, "", "\Calendar")
         MoveAppointment = lResult
     End Function

@@ -140,11 +140,12 @@ Public Class WMAppointmentItem
             HeaderValue = PriraTo.TransferEncoding.EncodeMIMEHeader(HeaderValue, "UTF-8", False, False)
         End If
 
-        ' Replacement needs the exact text "Name: old value" followed by CRLF; InStr's position
-        ' counts as True when non-zero.
+        ' Replacement needs the exact text "Name: old value" followed by CRLF, which is put after
+        ' the last line for the replace; InStr's position counts as True when non-zero.
         If InStr(1, Headers, HeaderName & ": ") Then
             sOldHeaderValue = PriraTo.modStrings.GetSubString(Headers, HeaderName & ": ", vbCr)
-            Headers = Replace(Headers, HeaderName & ": " & sOldHeaderValue & vbCrLf, HeaderName & ": " & HeaderValue & vbCrLf)
+            Headers = Replace(Headers & vbCrLf, HeaderName & ": " & sOldHeaderValue & vbCrLf, HeaderName & ": " & HeaderValue & vbCrLf)
+            Headers = Left(Headers, Len(Headers) - 2)
         Else
             ' A value that already ends in CRLF is appended as is; otherwise a CRLF is put before
             ' it.

@@ -69,7 +69,8 @@ Public Module modCalendar
     objAppointmentItems.Host = ""
     objAppointmentItems.SetHost()
     ' The webmail item is removed only when the index entry removal returns 1.
-    If objAppointmentItems.RemoveAppointment = 1 Then objWebMail.RemoveAppointmentItem()
+    nError = objAppointmentItems.RemoveAppointment
+    If nError = 1 Then objWebMail.RemoveAppointmentItem()
     objAppointmentItems = Nothing
     objWebMail = Nothing
 
