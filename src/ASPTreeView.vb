@@ -515,7 +515,7 @@ Public Class ASPTreeView
         If m_UpLevelClientTree Then m_ViewSource = True
         m_ReClass = "Class=""" & m_Class & """"
         If m_ViewSource Then
-            m_Source = "<nobr><span " & m_ReClass & " >"
+            m_Source = IIf(m_WasViewSource, m_Source, "") & "<nobr><span " & m_ReClass & " >"
         Else
             Response.Write("<nobr><span " & m_ReClass & " >")
         End If
@@ -1864,7 +1864,7 @@ Public Class ASPTreeView
                 m_UserQueryString = m_UserQueryString & "&"
             End If
         End If
-        For Each Item In Request.QueryString(ID)
+        For Each Item In If(Request.QueryString.GetValues(ID), New String() {})
             m_UserQueryString = m_UserQueryString & ID & "=" & System.Web.HttpUtility.UrlEncode(CStr(Item)) & "&"
         Next
         m_UserQueryString = m_UserQueryString & "s" & ID & "=" & System.Web.HttpUtility.UrlEncode(CStr(Request.QueryString("s" & ID))) & "&" & ID & "Exp=" & System.Web.HttpUtility.UrlEncode(CStr(Request.QueryString(ID & "Exp")))
