@@ -521,9 +521,8 @@ Public Module modCalendar
 
     Try
       For Each objCulture In System.Globalization.CultureInfo.GetCultures(System.Globalization.CultureTypes.SpecificCultures)
-        ' A duplicate English name throws, which ends the loop and returns the cultures gathered
-        ' so far.
-        dic.Add(objCulture.EnglishName, objCulture.Name)
+        ' A duplicate English name keeps the first culture of that name.
+        If Not dic.ContainsKey(objCulture.EnglishName) Then dic.Add(objCulture.EnglishName, objCulture.Name)
       Next
     Catch ex As Exception
       Iserror = ex

@@ -18,8 +18,14 @@ Namespace PriraTo
             Return System.Web.HttpUtility.JavaScriptStringEncode(s, False)
         End Function
 
+        ' True when .NET's encoding of that name writes some characters in more than one byte;
+        ' False for a single-byte or an unknown charset.
         Public Shared Function IsMultibyteCharset(ByVal sCharset As String) As Boolean
-            Throw New NotImplementedException()
+            Try
+                Return Not System.Text.Encoding.GetEncoding(sCharset).IsSingleByte
+            Catch ex As ArgumentException
+                Return False
+            End Try
         End Function
     End Class
 
@@ -37,8 +43,29 @@ Namespace PriraTo
     End Module
 
     Public Module modQuotedPrintable
+        ' MimeKit's quoted-printable encoder, its line breaks written as CRLF and without the soft
+        ' break it adds after an unterminated last line. With bEncodeCRLF, CR and LF bytes are
+        ' written as =0D and =0A instead of line breaks.
         Public Function QuotedPrintableEncode(ByVal bData As Byte(), ByVal bEncodeCRLF As Boolean) As String
-            Throw New NotImplementedException()
+            If Not bEncodeCRLF Then Return EncodeLines(bData)
+            Dim sResult As New System.Text.StringBuilder()
+            Dim nStart As Integer = 0
+            For i As Integer = 0 To bData.Length
+                If i = bData.Length OrElse bData(i) = 13 OrElse bData(i) = 10 Then
+                    sResult.Append(EncodeLines(bData.Skip(nStart).Take(i - nStart).ToArray()))
+                    If i < bData.Length Then sResult.Append(If(bData(i) = 13, "=0D", "=0A"))
+                    nStart = i + 1
+                End If
+            Next
+            Return sResult.ToString()
+        End Function
+
+        Private Function EncodeLines(ByVal bData As Byte()) As String
+            Dim oEncoder As New MimeKit.Encodings.QuotedPrintableEncoder()
+            Dim bOutput(oEncoder.EstimateOutputLength(bData.Length) - 1) As Byte
+            Dim sText As String = System.Text.Encoding.ASCII.GetString(bOutput, 0, oEncoder.Flush(bData, 0, bData.Length, bOutput))
+            If sText.EndsWith("=" & vbLf) Then sText = sText.Substring(0, sText.Length - 2)
+            Return sText.Replace(vbLf, vbCrLf)
         End Function
     End Module
 End Namespace

@@ -52,6 +52,7 @@ Module AddressUtil
       End If
     ElseIf lLeftBracket = 0 And lRightBracket = 0 Then
       ' No Brackets, process as primitive address
+      sEmail = sAddress
       ParseAddress = ValidateAddress(sEmail)
     Else
       ParseAddress = 0

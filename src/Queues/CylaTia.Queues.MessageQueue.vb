@@ -1,3 +1,4 @@
+Imports System.Runtime.InteropServices
 Namespace Queues
 Public Class MessageQueue
 
@@ -9,14 +10,14 @@ Public Class MessageQueue
     End Function
     ''' <summary>
     ''' Declared Ansi, so strings are marshalled in the system code page, and characters outside it
-    ''' may not reach the library intact.
+    ''' may not reach the library intact. Pointers to plain strings, as Mono marshals no Ansi BSTR.
     ''' </summary>
-    Private Declare Ansi Function GenerateQueueFile Lib "MEAIQUE.dll" (ByRef MessageFilename As String, ByRef Sender As String, ByRef RecipientList As String, ByRef MessageID As String) As Integer
+    Private Declare Ansi Function GenerateQueueFile Lib "MEAIQUE.dll" (<MarshalAs(UnmanagedType.LPStr)> ByRef MessageFilename As String, <MarshalAs(UnmanagedType.LPStr)> ByRef Sender As String, <MarshalAs(UnmanagedType.LPStr)> ByRef RecipientList As String, <MarshalAs(UnmanagedType.LPStr)> ByRef MessageID As String) As Integer
 
     Public Function CreateMessageFromTemplate(TemplateFile As String, OutputFile As String, ParamListAsXML As String) As Long
         Return GenerateMessageFromTemplate(TemplateFile, OutputFile, ParamListAsXML)
     End Function
-    Private Declare Ansi Function GenerateMessageFromTemplate Lib "MEAIQUE.dll" (ByRef TemplateFile As String, ByRef OutputFile As String, ByRef ParamListAsXML As String) As Integer
+    Private Declare Ansi Function GenerateMessageFromTemplate Lib "MEAIQUE.dll" (<MarshalAs(UnmanagedType.LPStr)> ByRef TemplateFile As String, <MarshalAs(UnmanagedType.LPStr)> ByRef OutputFile As String, <MarshalAs(UnmanagedType.LPStr)> ByRef ParamListAsXML As String) As Integer
 
 End Class
 End Namespace
