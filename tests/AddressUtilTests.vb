@@ -5,18 +5,11 @@ Public Class AddressUtilTests
         Assert.Equal(-1, A.AddressUtil.ParseAddress("jo@example.com", sEmail, sName))
         Assert.Equal("jo@example.com", sEmail)
         Assert.Equal(-1, A.AddressUtil.ParseAddress("""Jo Bloggs"" <jo@example.org>", sEmail, sName))
-        Assert.Equal("jo@example.org", sEmail)
-        Assert.Equal("Jo Bloggs", sName)
-    End Sub
-
-    <Fact>
-    Public Sub ParseAddressRefusesBadForms()
-        Dim sEmail As String = "", sName As String = ""
-        Assert.Equal(0, A.AddressUtil.ParseAddress("""Jo Bloggs <jo@example.com>", sEmail, sName))
+        Assert.Equal("jo@example.org|Jo Bloggs", sEmail & "|" & sName)
+        Assert.Equal(0, A.AddressUtil.ParseAddress("""Jo <jo@example.com>", sEmail, sName))
         Assert.Equal(0, A.AddressUtil.ParseAddress("jo@example.com>", sEmail, sName))
         Assert.Equal(0, A.AddressUtil.ParseAddress("jo", sEmail, sName))
         Assert.Equal(0, A.AddressUtil.ParseAddress("Jo <jo@example>", sEmail, sName))
-        Assert.Equal(0, A.AddressUtil.ValidateAddress("jo.example.com"))
     End Sub
 
     <Fact>

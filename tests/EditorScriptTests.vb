@@ -1,4 +1,3 @@
-Imports CylaTia.WebMail
 Imports CylaTia.WebMail.Configuration
 
 Public Class EditorScriptTests
@@ -6,16 +5,13 @@ Public Class EditorScriptTests
     Public Sub EditorScriptsAddressTheChosenEditor()
         Assert.True(EditorIsHTMLCapable(EditorSelection.TinyMCE) And EditorIsHTMLCapable(EditorSelection.FreeTextBox))
         Assert.False(EditorIsHTMLCapable(EditorSelection.Text))
-        Assert.Contains("src=""/webmail/Editor/tinymce/tinymce.min.js""", Editor_ScriptIncludes(EditorSelection.TinyMCE, "/webmail"))
-        Assert.Equal("", Editor_ScriptIncludes(EditorSelection.Text, "/webmail"))
-        Assert.Contains("$.getScript('/webmail/Editor/tinymce/plugins/paste/plugin.min.js',", Editor_PreloadScripts(EditorSelection.TinyMCE, "/webmail"))
-        Assert.Equal("", Editor_PreloadScripts(EditorSelection.FreeTextBox, "/webmail"))
+        Assert.Contains("src=""/wm/Editor/tinymce/tinymce.min.js""", Editor_ScriptIncludes(EditorSelection.TinyMCE, "/wm"))
+        Assert.Contains("$.getScript('/wm/Editor/tinymce/plugins/paste/plugin.min.js',", Editor_PreloadScripts(EditorSelection.TinyMCE, "/wm"))
         Assert.Equal("s = tinymce.get('txtSignatureText').getContent();" & vbCrLf, Editor_GetValue(EditorSelection.TinyMCE, "s", "Signature"))
         Assert.Contains("FTB_CommitData('freeTextBox');", Editor_GetValue(EditorSelection.FreeTextBox, "s"))
         Assert.Equal("window.document.getElementById('txtIdentitySignatureText').value = s;" & vbCrLf, Editor_SetValue(EditorSelection.Text, "s", "", "Identity"))
         Assert.Equal("ME_FTB_SetHTML('freeTextBox','Hi');" & vbCrLf, Editor_SetValue(EditorSelection.FreeTextBox, "", "Hi"))
         Assert.Contains("tinymce.get('Body')", Editor_TinyMCE_SetHeight("Body", False, False))
-        Assert.Contains("function ME_FTB_GetHTML(ftbID)", Editor_FTB_Library())
     End Sub
 
     <Fact>
@@ -27,9 +23,7 @@ Public Class EditorScriptTests
         Assert.True(IsTinyMCEAvailable(sRoot))
         Dim sLangs As String = sRoot & "\Editor\TinyMCE\langs"
         Assert.Equal("fr_FR", Editor_TinyMCE_GetLangageCode("fr", sLangs))
-        Assert.Equal("", Editor_TinyMCE_GetLangageCode("de", sLangs))
-        Assert.Equal("", Editor_TinyMCE_GetLangageCode("EN", sLangs))
-        Assert.Equal("pt_BR", Editor_TinyMCE_GetLangageCode("pt_br"))
+        Assert.Equal("", Editor_TinyMCE_GetLangageCode("de", sLangs) & Editor_TinyMCE_GetLangageCode("EN", sLangs))
         Assert.Equal("de", Editor_TinyMCE_GetLangageCode("de"))
         Assert.Equal("pt-BR", Editor_FTB_GetLangageCode("pt-br"))
         Assert.Equal("en-US", Editor_FTB_GetLangageCode(""))

@@ -75,16 +75,17 @@ static char *xml_text(const char *s, const char *end)
 int GenerateMessageFromTemplate(char **template_file, char **output_file, char **param_list)
 {
     char *path = unix_path(*template_file), *text, *key, *value, *at, *p, *q;
-    long size;
-    size_t from;
+    size_t size = 0, from, got;
     FILE *f = fopen(path, "rb");
     free(path);
     if (!f) return 0;
-    fseek(f, 0, SEEK_END);
-    size = ftell(f);
-    rewind(f);
-    text = malloc(size + 1);
-    text[fread(text, 1, size, f)] = 0;
+    text = malloc(4097);
+    while ((got = fread(text + size, 1, 4096, f)) > 0) {
+        size += got;
+        text = realloc(text, size + 4097);
+    }
+    text[size] = 0;
+    if (ferror(f)) { fclose(f); free(text); return 0; }
     fclose(f);
 
     for (p = strstr(*param_list, "<param name=\""); p; p = strstr(p, "<param name=\"")) {
@@ -117,9 +118,9 @@ int GenerateMessageFromTemplate(char **template_file, char **output_file, char *
     f = fopen(path, "wb");
     free(path);
     if (!f) { free(text); return 0; }
-    size = fwrite(text, 1, strlen(text), f) == strlen(text);
+    got = fwrite(text, 1, strlen(text), f) == strlen(text);
     free(text);
-    return fclose(f) == 0 && size;
+    return fclose(f) == 0 && got;
 }
 
 /* This machine's host name and its length; 0 with the needed size when the buffer is too small. */
