@@ -149,27 +149,6 @@ Namespace CylaTia.Administration
         End Function
     End Class
 
-    Public Class Identity
-        Public Function GetEmail() As String
-            Throw New NotImplementedException()
-        End Function
-    End Class
-
-    Public Class IdentityCollection
-        Public Function GetIdentityByID(ByVal sID As String) As Identity
-            Throw New NotImplementedException()
-        End Function
-    End Class
-
-    Public Class IdentitiesManager
-        Public Sub New(ByVal sPostoffice As String, ByVal sMailbox As String)
-        End Sub
-
-        Public Function DeSerializeIdentitiesData(ByRef oIdentities As IdentityCollection) As Long
-            Throw New NotImplementedException()
-        End Function
-    End Class
-
     Public Class Licensing
         Public Shared Function GetProductVersion(ByVal sHost As String) As Long
             Throw New NotImplementedException()

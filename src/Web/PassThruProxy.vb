@@ -283,6 +283,8 @@ Public Class PassThruProxy
             End If
 
         End If ' end of relay to xmpp
+        ' Nothing forwarded: the step is complete, and the pipeline is told so through its callback.
+        If TypeOf http Is CIAsyncResult AndAlso cb IsNot Nothing Then cb(http)
         BeginAsyncRequest = http
     End Function
 

@@ -174,7 +174,8 @@ Public Class Page
             LoginLib.LastSuccessfulLogin = -1
             LoginLib.LoginAttempts = -1
 
-            If (Password.Length > 0 And LoginLib.ValidateLogin = 1) Then
+            ' Without the credentials check (a valid token cookie) the login is loaded by name alone.
+            If (If(PerformCredentialsCheck, Password.Length > 0 And LoginLib.ValidateLogin = 1, LoginLib.GetLogin = 1)) Then
                 If (PerformCredentialsCheck AndAlso Password <> LoginLib.Password) Then
                     Result = Administration.Login.AuthResult.Failed
                 Else
