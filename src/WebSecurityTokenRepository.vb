@@ -99,7 +99,7 @@ Public Class WebSecurityTokenRepository
     End Function
 
     ''' <summary>
-    ''' Returns 1 when the delete succeeds, 2 on FileNotFoundException and 0 on any other failure,
+    ''' Returns 1 when the delete succeeds, 2 when the token file does not exist and 0 on any failure,
     ''' including ArgumentException for an invalid token, mailbox or postoffice.
     ''' </summary>
     Public Shared Function DiscardToken(Token As String, Mailbox As String, Postoffice As String) As Int32
@@ -110,6 +110,8 @@ Public Class WebSecurityTokenRepository
             ' Get token
             Dim oTokenFile As IO.FileInfo = GetTokenFile(Token, Mailbox, Postoffice)
 
+            ' Delete does nothing for a missing file, so a missing token is told here.
+            If Not oTokenFile.Exists Then Return 2
             oTokenFile.Delete()
 
         Catch NotFound As System.IO.FileNotFoundException
@@ -145,7 +147,7 @@ Public Class WebSecurityTokenRepository
                 ' scan.
                 Try
 
-                    Dim fileName As String = oTokenDir.FullName & "\" & tokenFile.ToString
+                    Dim fileName As String = tokenFile.FullName
                     Dim lastWrite As Date = IO.File.GetLastWriteTime(fileName)
 
                     ' 24 * 14 = 336 hours, matching the 14-day cookie. DateDiff counts hour
