@@ -64,9 +64,9 @@ Public Class SiteFixture
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        oChat.Kill()
         Process.Start("kill", "-TERM " & oScript.Id).WaitForExit()
         oScript.WaitForExit(10000)
+        If Not oChat.HasExited Then oChat.Kill()
     End Sub
 End Class
 
