@@ -84,8 +84,8 @@ Public Class PageTests
     <Fact>
     Public Sub TimeZoneAndOffsetComeFromTheMailbox()
         Dim oPage = SignedIn()
-        Assert.Equal("UTC", oPage.MailboxTimeZoneName)
-        Assert.Equal(0, oPage.UserUtcOffset)
+        Assert.Equal("Europe/London", oPage.MailboxTimeZoneName)
+        Assert.Equal(CInt(-TimeZoneInfo.FindSystemTimeZoneById("Europe/London").GetUtcOffset(Date.UtcNow).TotalMinutes), oPage.UserUtcOffset)
 
         oPage.MailboxTimeZoneName = "Asia/Tokyo"
         oPage = SignedIn()
