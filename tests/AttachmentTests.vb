@@ -1,49 +1,6 @@
 Imports System.Web
 Imports System.Xml.Linq
 
-' A multipart/form-data POST of files, each (client file name, content type, bytes).
-Friend Class FilePost
-    Inherits System.Web.Hosting.SimpleWorkerRequest
-    Private Const Boundary As String = "xBOUNDARYx"
-    Private ReadOnly bBody As Byte()
-
-    Public Sub New(ByVal ParamArray oFiles As Tuple(Of String, String, Byte())())
-        MyBase.New("upload.aspx", "", TextWriter.Null)
-        Dim ms As New MemoryStream()
-        For i As Integer = 0 To oFiles.Length - 1
-            Dim sHead As String = "--" & Boundary & vbCrLf & "Content-Disposition: form-data; name=""File" & (i + 1) & """; filename=""" & oFiles(i).Item1 & """" & vbCrLf & "Content-Type: " & oFiles(i).Item2 & vbCrLf & vbCrLf
-            ms.Write(Text.Encoding.UTF8.GetBytes(sHead), 0, Text.Encoding.UTF8.GetByteCount(sHead))
-            ms.Write(oFiles(i).Item3, 0, oFiles(i).Item3.Length)
-            ms.Write(Text.Encoding.ASCII.GetBytes(vbCrLf), 0, 2)
-        Next
-        Dim sEnd As String = "--" & Boundary & "--" & vbCrLf
-        ms.Write(Text.Encoding.ASCII.GetBytes(sEnd), 0, sEnd.Length)
-        bBody = ms.ToArray()
-    End Sub
-
-    Public Overrides Function GetHttpVerbName() As String
-        Return "POST"
-    End Function
-
-    Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
-        If index = HeaderContentType Then Return "multipart/form-data; boundary=" & Boundary
-        If index = HeaderContentLength Then Return bBody.Length.ToString()
-        Return MyBase.GetKnownRequestHeader(index)
-    End Function
-
-    Public Overrides Function GetPreloadedEntityBody() As Byte()
-        Return bBody
-    End Function
-
-    Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
-        Return True
-    End Function
-
-    Public Overrides Function GetTotalEntityBodyLength() As Integer
-        Return bBody.Length
-    End Function
-End Class
-
 Public Class AttachmentTests
     Private Shared Function DraftFile(ByVal sConfig As String, ByVal sID As String) As String
         Return Path.Combine(sConfig, "Postoffices", "po", "mailboxes", "jo", "Drafts", sID)
@@ -81,7 +38,7 @@ Public Class AttachmentTests
     Public Sub AddUploadedAttachmentsCreatesTheDraftAndAnswersJson()
         Dim sConfig As String = SampleInstallation.Fresh()
         Dim bPdf As Byte() = Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray()
-        Dim oRequest As HttpRequest = New HttpContext(New FilePost(
+        Dim oRequest As HttpRequest = New HttpContext(HostedRequest.Files(
             Tuple.Create("C:\docs\one.pdf", "application/pdf", bPdf),
             Tuple.Create("two.txt", "text/plain", Text.Encoding.ASCII.GetBytes("two")))).Request
         Dim oResponse As New HttpResponse(New StringWriter())

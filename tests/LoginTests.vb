@@ -3,51 +3,11 @@ Imports System.Web.Hosting
 Imports System.Web.SessionState
 Imports CylaTia.Administration
 
-' A posted sign-in form from 127.0.0.1 to http://localhost/webmail/login.aspx.
-Friend Class SignInRequest
-    Inherits SimpleWorkerRequest
-
-    Private ReadOnly oBody As Byte()
-
-    Public Sub New(ByVal sForm As String)
-        MyBase.New("/webmail", AppDomain.CurrentDomain.BaseDirectory, "login.aspx", "", New StringWriter())
-        oBody = Text.Encoding.ASCII.GetBytes(sForm)
-    End Sub
-
-    Public Overrides Function GetHttpVerbName() As String
-        Return "POST"
-    End Function
-
-    Public Overrides Function GetRemoteAddress() As String
-        Return "127.0.0.1"
-    End Function
-
-    Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
-        Select Case index
-            Case HeaderHost : Return "localhost"
-            Case HeaderContentType : Return "application/x-www-form-urlencoded"
-            Case HeaderContentLength : Return CStr(oBody.Length)
-        End Select
-        Return MyBase.GetKnownRequestHeader(index)
-    End Function
-
-    Public Overrides Function GetPreloadedEntityBody() As Byte()
-        Return oBody
-    End Function
-
-    Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
-        Return True
-    End Function
-End Class
-
 Public Class LoginTests
     Private ReadOnly sConfig As String = SampleInstallation.Fresh()
 
     Private Shared Function NewContext() As HttpContext
-        Dim oContext As New HttpContext(New SignInRequest("offset=60"))
-        SessionStateUtility.AddHttpSessionStateToContext(oContext, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"),
-            New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
-        Return oContext
+        Return HostedRequest.Context(HostedRequest.Form("/webmail", "login.aspx", "", "offset=60"))
     End Function
 
     Private Shared Function SignIn(ByVal oContext As HttpContext, ByVal sUser As String, ByVal sPassword As String, Optional ByVal sKey As String = "",

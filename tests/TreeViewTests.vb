@@ -2,35 +2,6 @@ Imports System.Web
 Imports System.Web.Hosting
 
 Public Class TreeViewTests
-    ' A request for /app/tree.aspx with a query string and, for a POST, a form body.
-    Private Class TreeRequest
-        Inherits SimpleWorkerRequest
-        Private ReadOnly m_Form As Byte()
-
-        Public Sub New(ByVal sQuery As String, ByVal sForm As String)
-            MyBase.New("/app", Path.GetTempPath(), "tree.aspx", sQuery, TextWriter.Null)
-            If sForm IsNot Nothing Then m_Form = Text.Encoding.ASCII.GetBytes(sForm)
-        End Sub
-
-        Public Overrides Function GetHttpVerbName() As String
-            Return If(m_Form Is Nothing, "GET", "POST")
-        End Function
-
-        Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
-            If m_Form IsNot Nothing AndAlso index = HeaderContentType Then Return "application/x-www-form-urlencoded"
-            If m_Form IsNot Nothing AndAlso index = HeaderContentLength Then Return m_Form.Length.ToString()
-            Return MyBase.GetKnownRequestHeader(index)
-        End Function
-
-        Public Overrides Function GetPreloadedEntityBody() As Byte()
-            Return m_Form
-        End Function
-
-        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
-            Return m_Form IsNot Nothing
-        End Function
-    End Class
-
     ' Mail > (Inbox > Work), Sent; Work is added last and must still follow Inbox.
     Private Shared Function NewTree(ByVal eStyle As CylaTia.ASPTreeView.ASPCCTreeStyle) As CylaTia.ASPTreeView
         Dim oTree As New CylaTia.ASPTreeView
@@ -48,7 +19,7 @@ Public Class TreeViewTests
     ' Joins the view to a request and a response; returns what the response receives.
     Private Shared Function Connect(ByVal oTree As CylaTia.ASPTreeView, ByVal sQuery As String, Optional ByVal sForm As String = Nothing) As StringWriter
         Connect = New StringWriter
-        oTree.RunWithinCOM(New HttpContext(New TreeRequest(sQuery, sForm)).Request, New HttpResponse(Connect))
+        oTree.RunWithinCOM(New HttpContext(If(sForm Is Nothing, New HostedRequest("/app", "GET", "tree.aspx", sQuery, TextWriter.Null), HostedRequest.Form("/app", "tree.aspx", sQuery, sForm))).Request, New HttpResponse(Connect))
     End Function
 
     Private Shared Function Render(ByVal oTree As CylaTia.ASPTreeView, ByVal sQuery As String, Optional ByVal sForm As String = Nothing) As String

@@ -4,7 +4,7 @@ Imports System.Web.UI.HtmlControls
 
 Public Class UploadTests
     ' A file input of a page posted back with the request (what the page's postback does).
-    Private Shared Function PostedInput(ByVal oPost As FilePost) As HtmlInputFile
+    Private Shared Function PostedInput(ByVal oPost As HostedRequest) As HtmlInputFile
         Dim oPage As New Page()
         GetType(Page).GetMethod("SetContext", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(oPage, {New HttpContext(oPost)})
         Dim oInput As New HtmlInputFile With {.ID = "File1"}
@@ -18,7 +18,7 @@ Public Class UploadTests
         Dim sFolder As String = Path.Combine(SampleInstallation.Fresh(), "Postoffices", "po", "mailboxes", "jo", "Inbox")
         Directory.CreateDirectory(sFolder)
         Dim bData As Byte() = Enumerable.Range(0, 1000).Select(Function(i) CByte((i * 7) Mod 256)).ToArray()
-        Dim oInput As HtmlInputFile = PostedInput(New FilePost(Tuple.Create("C:\docs\Résumé août.bin", "application/octet-stream", bData)))
+        Dim oInput As HtmlInputFile = PostedInput(HostedRequest.Files(Tuple.Create("C:\docs\Résumé août.bin", "application/octet-stream", bData)))
 
         Assert.True(New CylaTia.Web.Utilities().UploadItem(oInput, "po", "jo", "", "\Inbox", ""))
         ' Only the message is left: the saved upload it wraps is deleted.
@@ -32,7 +32,7 @@ Public Class UploadTests
         Assert.StartsWith("ITEM-ADD" & vbTab & Path.GetFileName(sMAI) & vbTab, File.ReadAllText(Path.Combine(sFolder, "INDEX.TAB")))
 
         ' ".." in the folder or message id: nothing stored.
-        oInput = PostedInput(New FilePost(Tuple.Create("x.txt", "text/plain", bData)))
+        oInput = PostedInput(HostedRequest.Files(Tuple.Create("x.txt", "text/plain", bData)))
         Assert.False(New CylaTia.Web.Utilities().UploadItem(oInput, "po", "jo", "", "\Inbox\..", ""))
         Assert.False(New CylaTia.Web.Utilities().UploadItem(oInput, "po", "jo", "", "\Inbox", "..\x"))
         Assert.Equal(2, Directory.GetFiles(sFolder).Length)

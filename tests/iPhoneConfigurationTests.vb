@@ -115,47 +115,9 @@ Public Class iPhoneConfigurationTests
         Assert.DoesNotContain("name=""ActiveSync""", iPhoneConfiguration.GetWebForm("/icons"))
     End Sub
 
-    ' A form posted to the configuration page; the response's headers are kept.
-    Private Class PostedForm
-        Inherits SimpleWorkerRequest
-        Private ReadOnly bBody As Byte()
-        Public ReadOnly Headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-
-        Public Sub New(ByVal sQuery As String, ByVal sBody As String, ByVal oOutput As TextWriter)
-            MyBase.New("/", AppDomain.CurrentDomain.BaseDirectory, "iphone.aspx", sQuery, oOutput)
-            bBody = Text.Encoding.ASCII.GetBytes(sBody)
-        End Sub
-
-        Public Overrides Function GetHttpVerbName() As String
-            Return "POST"
-        End Function
-
-        Public Overrides Function GetKnownRequestHeader(ByVal index As Integer) As String
-            If index = HeaderContentType Then Return "application/x-www-form-urlencoded"
-            If index = HeaderContentLength Then Return bBody.Length.ToString()
-            Return MyBase.GetKnownRequestHeader(index)
-        End Function
-
-        Public Overrides Function GetPreloadedEntityBody() As Byte()
-            Return bBody
-        End Function
-
-        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
-            Return True
-        End Function
-
-        Public Overrides Sub SendKnownResponseHeader(ByVal index As Integer, ByVal value As String)
-            Headers(GetKnownResponseHeaderName(index)) = value
-        End Sub
-
-        Public Overrides Sub SendUnknownResponseHeader(ByVal name As String, ByVal value As String)
-            Headers(name) = value
-        End Sub
-    End Class
-
     Private Shared Function PostBack(ByVal sQuery As String, ByVal sBody As String, Optional ByRef oHeaders As Dictionary(Of String, String) = Nothing) As String
         Dim oOutput As New StringWriter
-        Dim oRequest As New PostedForm(sQuery, sBody, oOutput)
+        Dim oRequest As HostedRequest = HostedRequest.Form("/", "iphone.aspx", sQuery, sBody, oOutput)
         Dim oContext As New HttpContext(oRequest)
         Try
             iPhoneConfiguration.HandleWebFormPostBack("/icons", oContext.Request, oContext.Response)
