@@ -50,9 +50,9 @@ Namespace CylaTia.Administration
 
     ' A time zone of System.TimeZoneInfo.
     Public Class InteropTimeZoneInfo
-        Public ReadOnly Info As TimeZoneInfo
+        Friend ReadOnly Info As TimeZoneInfo
 
-        Public Sub New(ByVal oInfo As TimeZoneInfo)
+        Friend Sub New(ByVal oInfo As TimeZoneInfo)
             Info = oInfo
         End Sub
 

@@ -4,8 +4,8 @@
 Namespace CylaTia.Administration
 
     Public Class Identity
-        Public ID As String = ""
-        Public Email As String = ""
+        Friend ID As String = ""
+        Friend Email As String = ""
 
         Public Function GetEmail() As String
             Return Email
@@ -13,7 +13,7 @@ Namespace CylaTia.Administration
     End Class
 
     Public Class IdentityCollection
-        Public ReadOnly Items As New List(Of Identity)
+        Friend ReadOnly Items As New List(Of Identity)
 
         ' Nothing when no identity has the id.
         Public Function GetIdentityByID(ByVal sID As String) As Identity

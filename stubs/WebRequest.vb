@@ -5,7 +5,6 @@ Namespace CylaTia.Administration
     Public Class WebRequest
         Public Enum RequestResult
             Failure = 0
-            Success = 1
         End Enum
 
         Public Structure SessionDetails
@@ -34,7 +33,7 @@ Namespace CylaTia.Administration
             Return "<![CDATA[" & If(sValue, "").Replace("]]>", "]]]]><![CDATA[>") & "]]>"
         End Function
 
-        ' Writes a whole XML answer: the result (0 or 1), its description and data.
+        ' Writes a whole XML answer: the result's number, its description and data.
         Public Shared Sub SendResponse(ByVal oResponse As System.Web.HttpResponse, ByVal Result As RequestResult, ByVal sDescription As String, ByVal sData As String)
             oResponse.ContentType = "text/xml"
             oResponse.Write(BaseElement.Header("RESPONSE", "RESULT", "") & "<RESULT>" & CInt(Result) & "</RESULT><DESCRIPTION>" & CDATA(sDescription) & "</DESCRIPTION><DATA>" & CDATA(sData) & "</DATA></BASEELEMENT>")
