@@ -63,5 +63,10 @@ Public Class UploadTests
             File.WriteAllText(Path.Combine(sDir, "report_fin_" & i & ".pdf"), "")
         Next
         Assert.Equal("report_fi_10.pdf", oUtil.ConvertFileStorageFilename("report-final.pdf", sDir))
+        ' No extension; a stem shorter than "_" and the counter.
+        File.WriteAllText(Path.Combine(sDir, "README"), "")
+        File.WriteAllText(Path.Combine(sDir, "a.txt"), "")
+        Assert.Equal("READ_1", oUtil.ConvertFileStorageFilename("README", sDir))
+        Assert.Equal("_1.txt", oUtil.ConvertFileStorageFilename("a.txt", sDir))
     End Sub
 End Class

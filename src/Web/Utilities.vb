@@ -88,11 +88,11 @@ Public Class Utilities
         Dim stripped As String
 
         ' Take the file extension first so we always have it
-        ext = filename.Substring(filename.LastIndexOf("."))
+        ext = If(filename.Contains("."), filename.Substring(filename.LastIndexOf(".")), "")
         maxLen = maxLen - ext.Length
 
         ' Strip out any illegal characters
-        stripped = filename.Substring(0, filename.LastIndexOf("."))
+        stripped = filename.Substring(0, filename.Length - ext.Length)
 
         For i = 0 To stripped.Length - 1
             c = stripped(i)
@@ -120,8 +120,8 @@ Public Class Utilities
                 ' Each pass rebuilds from the original fn and overwrites its last 1+digits
                 ' characters with "_" and the counter, so the name keeps its length:
                 ' "report_final" with ".pdf" gives "report_fin_1.pdf", and at ten
-                ' "report_fi_10.pdf".
-                newfn = fn.Remove(fn.Length - 1 - fc.ToString.Length, 1 + fc.ToString.Length) + "_" + CStr(fc) + ext
+                ' "report_fi_10.pdf". A stem no longer than that is replaced whole: "a" gives "_1".
+                newfn = fn.Remove(Math.Max(0, fn.Length - 1 - fc.ToString.Length)) + "_" + CStr(fc) + ext
             Loop While System.IO.File.Exists(path & "\" & newfn)
             fn = newfn
         Else
