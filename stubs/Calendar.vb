@@ -235,11 +235,15 @@ Namespace CylaTia.Administration
             Return nResult
         End Function
 
-        ' The month moved by the month boundaries that dDate crosses when nMinutes are added (the
-        ' day, already moved by the caller, needs no second look).
+        ' The month moved by one when the day, already moved by the caller over the days crossed,
+        ' wrapped over a month's end: forwards it is then no more than the days crossed, backwards
+        ' more than the length of the month moved into less the days crossed.
         Public Shared Function AdjustRecurrenceMonthOfYear(ByVal nMonth As Long, ByVal nDay As Long, ByVal dDate As Date, ByVal nMinutes As Long) As Long
             Dim dMoved As Date = dDate.AddMinutes(nMinutes)
-            Dim nMonths As Integer = (dMoved.Year * 12 + dMoved.Month) - (dDate.Year * 12 + dDate.Month)
+            Dim nDays As Integer = DaysCrossed(dDate, nMinutes)
+            Dim nMonths As Integer = 0
+            If nDays > 0 AndAlso nDay <= nDays Then nMonths = 1
+            If nDays < 0 AndAlso nDay - nDays > Date.DaysInMonth(dMoved.Year, dMoved.Month) Then nMonths = -1
             Return ((nMonth - 1 + nMonths) Mod 12 + 12) Mod 12 + 1
         End Function
     End Class

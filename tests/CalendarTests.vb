@@ -187,5 +187,11 @@ Public Class CalendarTests
         Assert.Equal("6", oStore.GetProperty("R1", "PR_BNP_RecurrenceMonthOfYear"))
         Assert.Equal("2024-06-30T22:00:00", oStore.GetProperty("R1", "PR_BNP_PatternStartDate"))
         Assert.Equal(3, Connections.Notify.Sent.Count)
+
+        ' Into July in UTC from 1 August local: the day (10 to 9) does not wrap, so the month stays.
+        SaveItem(sConfig, "cal", "R2", "PR_BNP_IsRecurring", "-1", "PR_BNP_RecurrenceDayOfMonth", "10", "PR_BNP_RecurrenceMonthOfYear", "7")
+        Assert.Equal(1, modCalendar.UpdateAppointmentTime(PO, "cal", "", "R2", #8/1/2024 1:00:00 AM#, #8/1/2024 2:00:00 AM#, 0, False))
+        Assert.Equal("9", OpenStore("cal").GetProperty("R2", "PR_BNP_RecurrenceDayOfMonth"))
+        Assert.Equal("7", OpenStore("cal").GetProperty("R2", "PR_BNP_RecurrenceMonthOfYear"))
     End Sub
 End Class
