@@ -10,9 +10,10 @@ Namespace CylaTia.Administration
         Public ValueName As String = ""
         Public Value As String = ""
 
-        ' 1 and Value filled when the option exists; else 0 and Value empty.
+        ' 1 and Value filled when the option exists; else 0 and Value empty. A query or name of
+        ' Nothing (e.g. no account in the session) is "" and matches no other row.
         Public Function GetOption() As Long
-            Dim oRow As String() = FindRow("OPTIONS", CStr(Scope), Query, ValueName)
+            Dim oRow As String() = FindRow("OPTIONS", CStr(Scope), If(Query, ""), If(ValueName, ""))
             If oRow Is Nothing Then
                 Value = ""
                 Return 0

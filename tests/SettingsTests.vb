@@ -103,7 +103,7 @@ Public Class SettingsTests
         SampleInstallation.Fresh()
         Assert.Equal(50, CylaTia.WebMail.Configuration.GetMaxContacts())
         Assert.True(CylaTia.WebMail.Configuration.IsRTL("AR"))
-        Assert.False(CylaTia.WebMail.Configuration.IsRTL("fr"))
+        Assert.False(CylaTia.WebMail.Configuration.IsRTL("fr") Or CylaTia.WebMail.Configuration.IsRTL(""))
         Dim sLangs As String = Path.Combine(Path.GetTempPath(), "langs-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sLangs)
         File.WriteAllText(Path.Combine(sLangs, "fr_FR.js"), "")
@@ -158,7 +158,7 @@ Public Class SettingsTests
             ' SmallButtons 2: the account's option, "1" when it has none.
             Assert.True(Summary("Android", "ExamplePO"))
             Assert.False(Summary(sDesktop, "ExamplePO"))
-            Assert.True(Summary(sDesktop, "ClosedPO"))
+            Assert.True(Summary(sDesktop, "ClosedPO") And Summary(sDesktop, Nothing))
             SetRegistry(WebMailOptions, "SmallButtons", 0)
             Assert.False(Summary(sDesktop, "ClosedPO"))
             SetRegistry(WebMailOptions, "SmallButtons", 1)
