@@ -76,8 +76,8 @@ Public Module Configuration
 
     sRTLLanguages = Administration.Options.GetOptionString("RTL Languages", "", "", "WebMail")
     ' Appending a comma to both sides lets the last entry match, case-insensitively. With "he,ar"
-    ' the test looks for "ar," in "he,ar,".
-    If InStr(sRTLLanguages & ",", sLang & ",", CompareMethod.Text) > 0 Then
+    ' the test looks for "ar," in "he,ar,". An empty language is not RTL.
+    If sLang <> "" AndAlso InStr(sRTLLanguages & ",", sLang & ",", CompareMethod.Text) > 0 Then
       Return True
     End If
 
