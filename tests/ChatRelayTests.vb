@@ -15,9 +15,9 @@ Public Class ChatRelayTests
 
     <Fact>
     Public Sub RelaysGetPutAndPostThroughTheSiteAnd503WhenTheServiceIsDown()
-        Dim oAnswer = oSite.Send("GET", "/http-bind/g?a=1")
+        Dim oAnswer = oSite.Send("GET", "/http-bind/g/h?a=1")
         Assert.Equal(HttpStatusCode.OK, oAnswer.StatusCode)
-        Assert.StartsWith("GET /http-bind/g?a=1" & vbLf, SiteFixture.Body(oAnswer))
+        Assert.StartsWith("GET /http-bind/g/h?a=1" & vbLf, SiteFixture.Body(oAnswer))
 
         oAnswer = oSite.Send("PUT", "/http-bind/p?b=2", "<body rid='1'/>")
         Assert.Equal(HttpStatusCode.OK, oAnswer.StatusCode)
@@ -27,11 +27,14 @@ Public Class ChatRelayTests
         Assert.Equal(HttpStatusCode.Forbidden, oAnswer.StatusCode)
         Assert.Equal("Invalid verb for MEDAVHandler", SiteFixture.Body(oAnswer))
 
-        ' MEDAVHandler refuses POST: its answer comes from the BeginRequest relay.
-        oAnswer = oSite.Send("POST", "/http-bind/q?c=3", "<body rid='2'/>")
-        Assert.Equal(HttpStatusCode.OK, oAnswer.StatusCode)
-        Assert.EndsWith("text/xml; charset=utf-8" & vbLf & vbLf & "<body rid='2'/>", SiteFixture.Body(oAnswer))
-        Assert.StartsWith("POST /http-bind/q?c=3", SiteFixture.Body(oAnswer))
+        ' MEDAVHandler refuses POST: its answer comes from the BeginRequest relay, each giving back
+        ' its connection to the chat service (the host has two).
+        For i As Integer = 1 To 3
+            oAnswer = oSite.Send("POST", "/http-bind/q?c=" & i, "<body rid='2'/>")
+            Assert.Equal(HttpStatusCode.OK, oAnswer.StatusCode)
+            Assert.EndsWith("text/xml; charset=utf-8" & vbLf & vbLf & "<body rid='2'/>", SiteFixture.Body(oAnswer))
+            Assert.StartsWith("POST /http-bind/q?c=" & i, SiteFixture.Body(oAnswer))
+        Next
 
         oSite.StopChatService()
         For Each sMethod As String In {"GET", "POST"}

@@ -312,6 +312,9 @@ Public Class PassThruProxy
                         Dim responseText As String = sr.ReadToEnd
 
                         oCtx.Context.Response.ContentType = response.ContentType
+                        ' Closing the response gives its connection back; left open, it stays taken,
+                        ' and once the host's connection limit is reached every relay waits.
+                        response.Close()
                         ' EndGetResponse throws for error statuses, so only success codes reach
                         ' this line, and all of them are sent on as 200.
                         oCtx.Context.Response.StatusCode = HttpStatusCode.OK

@@ -10,7 +10,13 @@ Module ChatService
         oListener.Start()
         Console.WriteLine("Chat service stand-in listening on " & oListener.Prefixes.First())
         Do
-            Answer(oListener.GetContext())
+            ' Mono's listener answers some requests itself (411 to a POST without a length) and still
+            ' hands them on, closed; those, and clients gone before their answer, are left alone.
+            Try
+                Answer(oListener.GetContext())
+            Catch ex As ObjectDisposedException
+            Catch ex As HttpListenerException
+            End Try
         Loop
     End Sub
 
