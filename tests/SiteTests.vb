@@ -23,11 +23,13 @@ Public Class SiteTests
         Assert.Contains("You are signed in.", SiteFixture.Body(SignIn("Username=jo%40ExamplePO&Password=secret")))
         Assert.Equal(HttpStatusCode.Found, SignIn("Username=jo%40ExamplePO&Password=wrong").StatusCode)
 
-        ' A new session carrying only the token cookie is signed in; a wrong token is not.
+        ' A new session carrying only the token cookie is signed in; a wrong token, or another user's
+        ' name with it, is not.
         oAnswer = SignIn("Username=jo%40ExamplePO&Password=secret&PersistentLogin=on")
         Dim sCookie As String = oAnswer.Headers.GetValues("Set-Cookie").First(Function(c) c.StartsWith("AuthenticationToken=")).Split(";"c)(0)
         Assert.Contains("You are signed in.", SiteFixture.Body(oSite.Send("GET", "/Default.aspx", sCookie:=sCookie)))
         Assert.Equal(HttpStatusCode.Found, oSite.Send("GET", "/Default.aspx", sCookie:=sCookie.Remove(sCookie.Length - 4) & "0000").StatusCode)
+        Assert.Equal(HttpStatusCode.Found, oSite.Send("GET", "/Default.aspx", sCookie:=sCookie.Replace("Username=jo@", "Username=max@")).StatusCode)
 
         Dim sKey As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("jo@ExamplePO:secret"))
         Assert.Contains("You are signed in.", SiteFixture.Body(oSite.Send("GET", "/Default.aspx?AuthKey=" & Uri.EscapeDataString(sKey))))

@@ -174,8 +174,9 @@ Public Class Page
             LoginLib.LastSuccessfulLogin = -1
             LoginLib.LoginAttempts = -1
 
-            ' Without the credentials check (a valid token cookie) the login is loaded by name alone.
-            If (If(PerformCredentialsCheck, Password.Length > 0 And LoginLib.ValidateLogin = 1, LoginLib.GetLogin = 1)) Then
+            ' Without the credentials check (a valid token cookie) the login is loaded by name alone,
+            ' and only the login of the mailbox and postoffice the token was issued for.
+            If (If(PerformCredentialsCheck, Password.Length > 0 And LoginLib.ValidateLogin = 1, LoginLib.GetLogin = 1 AndAlso String.Equals(LoginLib.UserName, PersistentLoginCookie("Mailbox") & "@" & PersistentLoginCookie("Postoffice"), StringComparison.OrdinalIgnoreCase))) Then
                 If (PerformCredentialsCheck AndAlso Password <> LoginLib.Password) Then
                     Result = Administration.Login.AuthResult.Failed
                 Else
