@@ -123,6 +123,8 @@ Public Class Login
     Private Shared Function GetServiceStatus(ByRef sPostoffice As String, ByRef sService As String) As Boolean
         ' Any exception while creating or querying Features counts as a disabled service.
         Try
+            ' An error left in Err by earlier code on this thread is not this check's.
+            Err.Clear()
             Dim oFeatures As New Features
 
             If Err.Number <> 0 Then Return 0
