@@ -18,7 +18,5 @@ Public Class AdministrationTests
         Assert.Equal("", oDetails.Key(2))
         Assert.Equal("", oDetails.Item(2))
         Assert.Throws(Of IndexOutOfRangeException)(Function() oDetails.Key(0))
-        ' Err.Raise leaves the thread's Err set; sign-in reads it (Login.GetServiceStatus).
-        Err.Clear()
     End Sub
 End Class
