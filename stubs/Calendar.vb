@@ -150,18 +150,16 @@ Namespace CylaTia.Administration
         End Sub
 
         Private Shared Function MailboxPath(ByVal sPostoffice As String, ByVal sMailbox As String) As String
-            Return Common.GetPostofficeRoot(sPostoffice) & "\mailboxes\" & sMailbox
+            Return Common.GetFolderPath(Common.GetPostofficeRoot(sPostoffice), sMailbox, "").TrimEnd("\"c)
         End Function
 
         Private Shared Function ReadIndex(ByVal sPostoffice As String, ByVal sMailbox As String) As List(Of String())
-            Dim sFile As String = MailboxPath(sPostoffice, sMailbox) & "\APPOINTMENTS.TAB"
-            If Not File.Exists(sFile) Then Return New List(Of String())
-            Return File.ReadAllLines(sFile).Where(Function(l) l.Length > 0).Select(Function(l) l.Split(ControlChars.Tab)).ToList()
+            Return ReadFileRows(MailboxPath(sPostoffice, sMailbox) & "\APPOINTMENTS.TAB")
         End Function
 
         Private Shared Sub WriteIndex(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal oEntries As List(Of String()))
             Directory.CreateDirectory(MailboxPath(sPostoffice, sMailbox))
-            File.WriteAllLines(MailboxPath(sPostoffice, sMailbox) & "\APPOINTMENTS.TAB", oEntries.Select(Function(e) String.Join(ControlChars.Tab, e)))
+            WriteFileRows(MailboxPath(sPostoffice, sMailbox) & "\APPOINTMENTS.TAB", oEntries)
         End Sub
 
         Private Function Entry() As String()

@@ -25,7 +25,7 @@ Namespace CylaTia.Administration
         Private ReadOnly sFile As String
 
         Public Sub New(ByVal sPostoffice As String, ByVal sMailbox As String)
-            sFile = CylaTia.Common.GetPostofficeRoot(sPostoffice) & "\mailboxes\" & sMailbox & "\IDENTITIES.TAB"
+            sFile = CylaTia.Common.GetFolderPath(CylaTia.Common.GetPostofficeRoot(sPostoffice), sMailbox, "IDENTITIES.TAB")
         End Sub
 
         ' 1 with the mailbox's identities read, 0 when it has no identities file.

@@ -147,7 +147,7 @@ Namespace CylaTia.Administration
 
         ' LOGIN.KEY in the mailbox's folder.
         Friend Shared Function LoginKeyFile(ByVal sMailbox As String, ByVal sPostoffice As String) As String
-            Return Common.GetPostofficeRoot(sPostoffice) & "\mailboxes\" & sMailbox & "\LOGIN.KEY"
+            Return Common.GetFolderPath(Common.GetPostofficeRoot(sPostoffice), sMailbox, "LOGIN.KEY")
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose

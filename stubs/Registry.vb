@@ -50,10 +50,19 @@ Namespace CylaTia.Administration
         End Function
 
         Friend Function ReadRows(ByVal sTable As String) As List(Of String())
+            Return ReadFileRows(TablePath(sTable))
+        End Function
+
+        Friend Sub WriteRows(ByVal sTable As String, ByVal oRows As List(Of String()))
+            WriteFileRows(TablePath(sTable), oRows)
+        End Sub
+
+        ' The rows of any TAB-separated file; none when it does not exist.
+        Friend Function ReadFileRows(ByVal sFile As String) As List(Of String())
             Dim oRows As New List(Of String())
             SyncLock oLock
-                If File.Exists(TablePath(sTable)) Then
-                    For Each sLine As String In File.ReadAllLines(TablePath(sTable))
+                If File.Exists(sFile) Then
+                    For Each sLine As String In File.ReadAllLines(sFile)
                         If sLine.Length > 0 Then oRows.Add(sLine.Split(ControlChars.Tab))
                     Next
                 End If
@@ -61,9 +70,9 @@ Namespace CylaTia.Administration
             Return oRows
         End Function
 
-        Friend Sub WriteRows(ByVal sTable As String, ByVal oRows As List(Of String()))
+        Friend Sub WriteFileRows(ByVal sFile As String, ByVal oRows As List(Of String()))
             SyncLock oLock
-                File.WriteAllLines(TablePath(sTable), oRows.Select(Function(r) String.Join(ControlChars.Tab, r)))
+                File.WriteAllLines(sFile, oRows.Select(Function(r) String.Join(ControlChars.Tab, r)))
             End SyncLock
         End Sub
 
