@@ -211,14 +211,14 @@ errorh:
                     bInclude = True
                     ' With no sLangRoot every line is kept. With a BaseName, the language must
                     ' have a token map, e.g. base "default" and code "en" need
-                    ' WebMail-default.net-tokens-en.map.
+                    ' Webmail-default.net-tokens-en.map.
                     If Len(sLangRoot) > 0 Then
                         If BaseName = "" Then
                             If Not Directory.Exists(sLangRoot & "\" & source) Then
                                 bInclude = False
                             End If
                         Else
-                            If Not File.Exists(sStartup & "\WebMail-" & BaseName & ".net-tokens-" & source & ".map") Then
+                            If Not File.Exists(sStartup & "\Webmail-" & BaseName & ".net-tokens-" & source & ".map") Then
                                 bInclude = False
                             End If
                         End If

@@ -212,14 +212,14 @@ Public Class WebSecurityTokenRepository
 
     ''' <summary>
     ''' Null or empty counts as valid. Names made only of dots and spaces, such as "..", and names
-    ''' holding characters invalid in file names, such as "\", are rejected so each value stays one
-    ''' folder level.
+    ''' holding characters invalid in file names, such as "\" (named itself: Mono's list lacks it), are
+    ''' rejected so each value stays one folder level.
     ''' </summary>
     Private Shared Function IsPathSegment(Value As String) As Boolean
 
         If String.IsNullOrEmpty(Value) Then Return True
         If Value.Trim("."c, " "c).Length = 0 Then Return False
-        Return Value.IndexOfAny(IO.Path.GetInvalidFileNameChars()) < 0
+        Return Value.IndexOfAny(IO.Path.GetInvalidFileNameChars()) < 0 AndAlso Not Value.Contains("\")
 
     End Function
 

@@ -21,10 +21,10 @@ Public Class PageTests
         End Property
     End Class
 
-    Private Function NewPage(Optional ByVal sQuery As String = "") As SettingsPage
+    Private Function NewPage(Optional ByVal sQuery As String = "", Optional ByVal sCookie As String = Nothing) As SettingsPage
         NewPage = New SettingsPage
         oOutput = New StringWriter
-        oContext = HostedRequest.Context(New HostedRequest("/", "GET", "Default.aspx", sQuery, oOutput))
+        oContext = HostedRequest.Context(New HostedRequest("/", "GET", "Default.aspx", sQuery, oOutput, sCookie:=sCookie))
         NewPage.ProcessRequest(oContext)
     End Function
 
@@ -102,6 +102,22 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub RememberedBareNameSignsInANewSession()
+        Assert.Equal(Login.AuthResult.Authenticated, NewPage("Username=jo&Password=secret&PersistentLogin=on").Authenticate())
+        Dim sCookie As String = "AuthenticationToken=" & oContext.Response.Cookies("AuthenticationToken").Value
+        Dim oPage = NewPage(sCookie:=sCookie)
+        Assert.Equal("jo", oPage.AuthenticatedUser.Mailbox)
+        Assert.Equal("ExamplePO", oPage.AuthenticatedUser.Postoffice)
+    End Sub
+
+    <Fact>
+    Public Sub GivenZoneWinsOverTheMailboxZone()
+        Dim oPage = SignedIn()
+        oPage.UpdateUserUtcOffset("America/New_York")
+        Assert.Equal(CInt(-TimeZoneInfo.FindSystemTimeZoneById("America/New_York").GetUtcOffset(Date.UtcNow).TotalMinutes), oPage.UserUtcOffset)
+    End Sub
+
+    <Fact>
     Public Sub GetTextReadsTheSessionsLanguage()
         Dim oPage = NewPage()
         Assert.Equal("Unknown or disabled user", oPage.GetText("[ME_TXT-UnknownorDisabledUser!]"))
@@ -132,5 +148,13 @@ Public Class PageTests
         Assert.Equal(1, WebSecurityTokenRepository.DiscardToken(sToken, "jo", "ExamplePO"))
         Assert.Equal(2, WebSecurityTokenRepository.DiscardToken(sToken, "jo", "ExamplePO"))
         Assert.Equal(0, WebSecurityTokenRepository.DiscardToken(sToken, "..", "ExamplePO"))
+    End Sub
+
+    <Fact>
+    Public Sub TokenValuesHoldingABackslashAreRefused()
+        Dim oTokens As New WebSecurityTokenRepository
+        Assert.Throws(Of ArgumentException)(Sub() oTokens.IssueToken("x\..\..\..\..\outside", "ExamplePO", "127.0.0.1"))
+        Assert.False(oTokens.ValidateToken("t", "jo\..\..\..\..\outside", "ExamplePO", "127.0.0.1"))
+        Assert.False(Directory.Exists(Path.Combine(sConfig, "outside")))
     End Sub
 End Class

@@ -38,6 +38,14 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub LanguagesOfABaseAreThoseWithItsTokenMap()
+        Dim sApp As String = Path.Combine(Path.GetDirectoryName(SampleInstallation.Fresh()), "app")
+        Assert.Equal({"en"}, CylaTia.Features.GetAvailableLangData(sApp, "Mondo").Keys.Cast(Of String)())
+        File.WriteAllText(Path.Combine(sApp, "Webmail-Mondo.net-tokens-fr.map"), "")
+        Assert.Equal({"en", "fr"}, CylaTia.Features.GetAvailableLangData(sApp, "Mondo").Keys.Cast(Of String)())
+    End Sub
+
+    <Fact>
     Public Sub HasAccessToServiceDefersToTheMailboxOnTwo()
         SampleInstallation.Fresh()
         ' Chat is "2" for the postoffice and "1" for jo.

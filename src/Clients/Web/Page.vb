@@ -399,7 +399,7 @@ Public Class Page
                     sTimeZone = sTimeZoneName
                 End If
 
-                oTZ = Administration.GetTimeZonebyID(Me.MailboxTimeZoneName)
+                oTZ = Administration.GetTimeZonebyID(sTimeZone)
 
                 If (oTZ Is Nothing) Then
                     Dim s As String
@@ -408,7 +408,7 @@ Public Class Page
 
                     If String.IsNullOrEmpty(s) Then
                         If (String.IsNullOrEmpty(sTimeZone)) Then
-                            Session("Offset") = (-1 * System.TimeZone.CurrentTimeZone.GetUtcOffset(Date.Now.ToUniversalTime).TotalMinutes)
+                            Session("Offset") = (-1 * System.TimeZone.CurrentTimeZone.GetUtcOffset(Date.Now).TotalMinutes)
                         Else
                             Session("Offset") = oMailbox.GetGMTAdjustment(sTimeZone)
                         End If
