@@ -233,15 +233,12 @@ Namespace CylaTia.Administration
             Return nResult
         End Function
 
-        ' The month moved by one when the day, already moved by the caller over the days crossed,
-        ' wrapped over a month's end: forwards it is then no more than the days crossed, backwards
-        ' more than the length of the month moved into less the days crossed.
+        ' The month moved by the months that adding nMinutes moves dDate across, as the day steps
+        ' work from the date. nDay, the day after both of modCalendar's day steps, tells nothing
+        ' of the step between them.
         Public Shared Function AdjustRecurrenceMonthOfYear(ByVal nMonth As Long, ByVal nDay As Long, ByVal dDate As Date, ByVal nMinutes As Long) As Long
             Dim dMoved As Date = dDate.AddMinutes(nMinutes)
-            Dim nDays As Integer = DaysCrossed(dDate, nMinutes)
-            Dim nMonths As Integer = 0
-            If nDays > 0 AndAlso nDay <= nDays Then nMonths = 1
-            If nDays < 0 AndAlso nDay - nDays > Date.DaysInMonth(dMoved.Year, dMoved.Month) Then nMonths = -1
+            Dim nMonths As Integer = (dMoved.Year - dDate.Year) * 12 + dMoved.Month - dDate.Month
             Return ((nMonth - 1 + nMonths) Mod 12 + 12) Mod 12 + 1
         End Function
     End Class

@@ -188,10 +188,15 @@ Public Class CalendarTests
         Assert.Equal("2024-06-30T22:00:00", oStore.GetProperty("R1", "PR_BNP_PatternStartDate"))
         Assert.Equal(3, Connections.Notify.Sent.Count)
 
-        ' Into July in UTC from 1 August local: the day (10 to 9) does not wrap, so the month stays.
-        SaveItem(sConfig, "cal", "R2", "PR_BNP_IsRecurring", "-1", "PR_BNP_RecurrenceDayOfMonth", "10", "PR_BNP_RecurrenceMonthOfYear", "7")
-        Assert.Equal(1, modCalendar.UpdateAppointmentTime(PO, "cal", "", "R2", #8/1/2024 1:00:00 AM#, #8/1/2024 2:00:00 AM#, 0, False))
-        Assert.Equal("9", OpenStore("cal").GetProperty("R2", "PR_BNP_RecurrenceDayOfMonth"))
-        Assert.Equal("7", OpenStore("cal").GetProperty("R2", "PR_BNP_RecurrenceMonthOfYear"))
+        ' A yearly item on Wednesday 31 July in UTC (1 August 00:30 local): moved to 01:00 local it is
+        ' still 31 July in UTC, moved on to 09:00 local it is Thursday 1 August.
+        SaveItem(sConfig, "cal", "R2", "PR_START_DATE", "2024-07-31T22:30:00", "PR_BNP_IsRecurring", "-1", "PR_BNP_RecurrenceDayOfWeekMask", "8", "PR_BNP_RecurrenceDayOfMonth", "31", "PR_BNP_RecurrenceMonthOfYear", "7")
+        Dim Masks = Function(dLocalStart As Date) As String
+                        Assert.Equal(1, modCalendar.UpdateAppointmentTime(PO, "cal", "", "R2", dLocalStart, dLocalStart.AddHours(1), 0, False))
+                        oStore = OpenStore("cal")
+                        Return String.Join(" ", {"DayOfWeekMask", "DayOfMonth", "MonthOfYear"}.Select(Function(s) oStore.GetProperty("R2", "PR_BNP_Recurrence" & s)))
+                    End Function
+        Assert.Equal("8 31 7", Masks(#8/1/2024 1:00:00 AM#))
+        Assert.Equal("16 1 8", Masks(#8/1/2024 9:00:00 AM#))
     End Sub
 End Class

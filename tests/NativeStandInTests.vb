@@ -28,6 +28,15 @@ Public Class NativeStandInTests
     End Sub
 
     <Fact>
+    Public Sub TemplateTakesEmptyElementsAndCharacterReferences()
+        Dim sFolder As String = NewFolder()
+        File.WriteAllText(Path.Combine(sFolder, "t.txt"), "From: {Sender}" & vbCrLf & "Subject: Welcome, {Name}! {Place}")
+        Dim sParams As String = "<params><param name=""Sender"" /><param name=""Name"">Zo&#235; &#38; Al</param><param name=""Place"">caf&#x00E9;</param></params>"
+        Assert.Equal(1L, New Queues.MessageQueue().CreateMessageFromTemplate(sFolder & "\t.txt", sFolder & "\out.txt", sParams))
+        Assert.Equal("From: " & vbCrLf & "Subject: Welcome, Zoë & Al! café", File.ReadAllText(sFolder & "/out.txt"))
+    End Sub
+
+    <Fact>
     Public Sub HostHelpersAnswerForThisMachine()
         Assert.Equal(Net.Dns.GetHostName(), GetNodeName())
         Dim sFolder As String = NewFolder(), sCurrent As String = Environment.CurrentDirectory

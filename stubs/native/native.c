@@ -51,15 +51,34 @@ int GenerateQueueFile(char **message_file, char **sender, char **recipients, cha
     return fclose(f) == 0;
 }
 
+/* Writes the character code as UTF-8 at o; the number of bytes. */
+static int utf8(unsigned long c, char *o)
+{
+    int n = c < 0x80 ? 1 : c < 0x800 ? 2 : c < 0x10000 ? 3 : 4, i;
+    for (i = n - 1; i > 0; i--, c >>= 6) o[i] = (char)(0x80 | (c & 0x3F));
+    o[0] = (char)(n == 1 ? c : (0xF00 >> n & 0xFF) | c);
+    return n;
+}
+
 /* The text of the XML element or attribute value from s to end, with the five predefined
- * entities decoded. */
+ * entities and character references (&#233; &#xE9;, as UTF-8) decoded; a decoded text is never
+ * longer than its source. */
 static char *xml_text(const char *s, const char *end)
 {
     static const char *names[] = { "&lt;", "&gt;", "&amp;", "&quot;", "&apos;" };
     static const char chars[] = "<>&\"'";
-    char *out = malloc(end - s + 1), *o = out;
+    char *out = malloc(end - s + 1), *o = out, *stop;
+    unsigned long code;
     int i;
     while (s < end) {
+        if (s[0] == '&' && s[1] == '#') {
+            code = s[2] == 'x' ? strtoul(s + 3, &stop, 16) : strtoul(s + 2, &stop, 10);
+            if (stop < end && *stop == ';' && code > 0 && code <= 0x10FFFF) {
+                o += utf8(code, o);
+                s = stop + 1;
+                continue;
+            }
+        }
         for (i = 0; i < 5; i++)
             if (strncmp(s, names[i], strlen(names[i])) == 0) break;
         if (i < 5) { *o++ = chars[i]; s += strlen(names[i]); }
@@ -70,8 +89,8 @@ static char *xml_text(const char *s, const char *end)
 }
 
 /* Copies the template to the output with each {name} replaced by the value of
- * <param name="name">value</param> in the list. 1 when written; 0 when the template cannot be
- * read or the output not written. */
+ * <param name="name">value</param> in the list (<param name="name" /> for an empty value).
+ * 1 when written; 0 when the template cannot be read or the output not written. */
 int GenerateMessageFromTemplate(char **template_file, char **output_file, char **param_list)
 {
     char *path = unix_path(*template_file), *text, *key, *value, *at, *p, *q;
@@ -97,7 +116,8 @@ int GenerateMessageFromTemplate(char **template_file, char **output_file, char *
         sprintf(key, "{%s}", value);
         free(value);
         p = strchr(q, '>');
-        q = p ? strstr(p, "</param>") : NULL;
+        if (p && p[-1] == '/') q = p--;    /* an empty element: the value from p + 1 to q is "" */
+        else q = p ? strstr(p, "</param>") : NULL;
         if (!q) { free(key); break; }
         value = xml_text(p + 1, q);
         for (from = 0; (at = strstr(text + from, key)) != NULL; ) {
