@@ -54,9 +54,10 @@ int GenerateQueueFile(char **message_file, char **sender, char **recipients, cha
 /* Writes the character code as UTF-8 at o; the number of bytes. */
 static int utf8(unsigned long c, char *o)
 {
+    static const unsigned char lead[] = { 0, 0x00, 0xC0, 0xE0, 0xF0 };   /* by the number of bytes */
     int n = c < 0x80 ? 1 : c < 0x800 ? 2 : c < 0x10000 ? 3 : 4, i;
     for (i = n - 1; i > 0; i--, c >>= 6) o[i] = (char)(0x80 | (c & 0x3F));
-    o[0] = (char)(n == 1 ? c : (0xF00 >> n & 0xFF) | c);
+    o[0] = (char)(lead[n] | c);
     return n;
 }
 
