@@ -346,7 +346,7 @@ Public Class ASPTreeView
                                     m_UpLevelClientTree = False
                                 Else
                                     If IsNumeric(Mid(Request.ServerVariables("HTTP_USER_AGENT"), URLFilePos + 5, 1)) Then
-                                        URLFilePos = Mid(Request.ServerVariables("HTTP_USER_AGENT"), URLFilePos + 5, 1)
+                                        URLFilePos = Val(Mid(Request.ServerVariables("HTTP_USER_AGENT"), URLFilePos + 5))
                                         If URLFilePos < 5 Then
                                             m_UpLevelClientTree = False
                                         End If
@@ -524,13 +524,16 @@ Public Class ASPTreeView
         For Each tmpNode In m_Nodes.GetNodes()
             If tmpNode.URLNavigateTree Then
                 If tmpNode.Children > 0 Then
+                    ' The "?" goes into this node's link only; m_URL stays as it is for the next
+                    ' node and for the plus/minus links, which add their own.
+                    tmpHref = m_URL
                     If Left(m_QueryString, 1) <> "?" Then
-                        m_URL = m_URL & "?"
+                        tmpHref = m_URL & "?"
                     End If
                     If tmpNode.Expanded Then
-                        tmpNode.URL = m_URL & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=N"
+                        tmpNode.URL = tmpHref & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=N"
                     Else
-                        tmpNode.URL = m_URL & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=Y"
+                        tmpNode.URL = tmpHref & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=Y"
                     End If
                 End If
             End If
@@ -717,7 +720,7 @@ Public Class ASPTreeView
                                 m_UpLevelClientTree = False
                             Else
                                 If IsNumeric(Mid(Request.ServerVariables("HTTP_USER_AGENT"), URLFilePos + 5, 1)) Then
-                                    URLFilePos = Mid(Request.ServerVariables("HTTP_USER_AGENT"), URLFilePos + 5, 1)
+                                    URLFilePos = Val(Mid(Request.ServerVariables("HTTP_USER_AGENT"), URLFilePos + 5))
                                     If URLFilePos < 5 Then
                                         m_UpLevelClientTree = False
                                     End If
@@ -893,13 +896,16 @@ Public Class ASPTreeView
         For Each tmpNode In m_Nodes
             If tmpNode.URLNavigateTree Then
                 If tmpNode.Children > 0 Then
+                    ' The "?" goes into this node's link only; m_URL stays as it is for the next
+                    ' node and for the plus/minus links, which add their own.
+                    tmpHref = m_URL
                     If Left(m_QueryString, 1) <> "?" Then
-                        m_URL = m_URL & "?"
+                        tmpHref = m_URL & "?"
                     End If
                     If tmpNode.Expanded Then
-                        tmpNode.URL = m_URL & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=N"
+                        tmpNode.URL = tmpHref & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=N"
                     Else
-                        tmpNode.URL = m_URL & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=Y"
+                        tmpNode.URL = tmpHref & m_QueryString & "&s" & m_ComponentID & "=" & tmpNode.Key & "&" & tmpStyle & "Exp=Y"
                     End If
                 End If
             End If

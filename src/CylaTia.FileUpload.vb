@@ -12,7 +12,7 @@ Public Class FileUpload
     Private poFormDetails As UploadFormDetails
     Private psServerPath As String
     Private psServerFilename As String = ""
-    Private psFileName As String
+    Private psFileName As String = ""
     Private pbytArrContents() As Byte
     Private psError As String
 
@@ -255,6 +255,7 @@ Public Class FileUpload
 
 saveError:
         psError = Err.Description
+        FileClose(iFileNo)
 
         Exit Function
     End Function
@@ -305,7 +306,15 @@ saveError:
 
         Dim fi2 As System.IO.FileInfo
         fi2 = New IO.FileInfo(sFileToWrap)
-        Dim fsReader As System.IO.FileStream = fi2.OpenRead
+        Dim fsReader As System.IO.FileStream
+        Try
+            fsReader = fi2.OpenRead
+        Catch
+            ' A missing or unreadable source leaves no open, half-written .MAI file behind.
+            sw.Close()
+            System.IO.File.Delete(sFileToCreate)
+            Throw
+        End Try
         ' VB array bounds are inclusive, so this holds Length+1 bytes. The −1 below encodes
         ' exactly the file bytes, e.g. 3 bytes → 4 base64 characters.
         Dim bBuf() As Byte = New Byte(fsReader.Length) {}

@@ -25,7 +25,8 @@ Public Class Features
         Dim nDestIndex As Integer
 
         nLength = Len(strSourceString)
-        If (nLength = 0) Then Return 0
+        ' An empty string empties the buffer too, so no earlier string's bytes are left in it.
+        If (nLength = 0) Then baDestBuffer = New Byte() {} : Return 0
 
         ' No code unit needs more than three UTF-8 bytes, so three bytes per character always
         ' fits. The buffer is trimmed to the real length afterwards.
@@ -131,8 +132,7 @@ Public Class Features
                     sFlagFile = GetListItem(NextLine, vbTab, 1)
                     sValue = GetListItem(NextLine, vbTab, 2)
 
-                    ' b is reused from line to line. If the second column is empty, ConvertString
-                    ' leaves b unchanged, and the previous line's bytes are converted again.
+                    ' b is reused from line to line; an empty second column gives an empty name.
                     nLen = ConvertString(sValue, b)
                     sValue = ConvertBytes(b)
 

@@ -247,12 +247,9 @@ Public Class Login
         oWebLoginResult.AuthenticationResult = MELogin.ValidateLogin()
         Dim sMailboxID As String = ""
 
-        ' The forwarded header is preferred for the country lookup and the access log. The
-        ' two-factor check and the HTTP audit line use REMOTE_ADDR instead.
-        Dim sClientIP As String = hc.Request.ServerVariables("HTTP_X_FORWARDED_FOR")
-        If String.IsNullOrEmpty(sClientIP) Then
-            sClientIP = hc.Request.ServerVariables("REMOTE_ADDR")
-        End If
+        ' The country lookup and the access log use the connection's address, as the two-factor
+        ' check and the HTTP audit line do: a forwarded header is whatever the client sends.
+        Dim sClientIP As String = hc.Request.ServerVariables("REMOTE_ADDR")
 
         ' Success needs a result of 1 and a Password property that still equals the typed password
         ' after validation.
@@ -302,7 +299,7 @@ Public Class Login
                         & "ClientIP=" & sClientIP _
                         & ", Country=" & hc.Session("Country_Code")
 
-                    modAudit.AuditEntry(27, sAccount, sMailboxID, sErrDesc, 5, 2)
+                    modAudit.AuditEntry(27, MELogin.Account, sMailboxID, sErrDesc, 5, 2)
 
                     oWebLoginResult.AuthenticationResult = 0
                     oWebLoginResult.bReportLoginFailure = True

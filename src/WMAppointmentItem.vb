@@ -147,10 +147,10 @@ Public Class WMAppointmentItem
             Headers = Replace(Headers & vbCrLf, HeaderName & ": " & sOldHeaderValue & vbCrLf, HeaderName & ": " & HeaderValue & vbCrLf)
             Headers = Left(Headers, Len(Headers) - 2)
         Else
-            ' A value that already ends in CRLF is appended as is; otherwise a CRLF is put before
-            ' it.
+            ' The new header goes on a line of its own after a CRLF; a value that already ends in
+            ' CRLF loses it, so no blank line ends the headers early.
             If Right(HeaderValue, 2) = vbCrLf Then
-                Headers = Headers & HeaderName & ": " & HeaderValue & vbCrLf
+                Headers = Headers & vbCrLf & HeaderName & ": " & Left(HeaderValue, Len(HeaderValue) - 2)
             Else
                 Headers = Headers & vbCrLf & HeaderName & ": " & HeaderValue
             End If

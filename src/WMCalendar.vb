@@ -140,12 +140,18 @@ Public Class WMCalendar
 
         cdoItems.MessageID = ""
 
-        ' Months are walked only when the start month is not after the finish month, and every
-        ' month uses the start date's year. When nothing is found, the array stays Nothing.
-        If dtStartDate.Month <= dtFinishDate.Month Then
-            For intMonth = dtStartDate.Month To dtFinishDate.Month
-                For intDay = 1 To DateTime.DaysInMonth(dtStartDate.Year, intMonth)
-                    myDateTime = New Date(dtStartDate.Year, intMonth, intDay)
+        ' Each listing starts afresh, so a second call does not append the same items again.
+        AppointmentCount = 0
+        dtAppointments = Nothing
+
+        ' Months are walked from the start month to the finish month, across year ends: intMonth
+        ' counts on from the start year's January and each month uses its own year. When nothing
+        ' is found, the array stays Nothing.
+        If dtStartDate.Month + 12 * dtStartDate.Year <= dtFinishDate.Month + 12 * dtFinishDate.Year Then
+            For intMonth = dtStartDate.Month To dtFinishDate.Month + 12 * (dtFinishDate.Year - dtStartDate.Year)
+                intYear = dtStartDate.Year + (intMonth - 1) \ 12
+                For intDay = 1 To DateTime.DaysInMonth(intYear, (intMonth - 1) Mod 12 + 1)
+                    myDateTime = New Date(intYear, (intMonth - 1) Mod 12 + 1, intDay)
                     ' The day key is "Y", a two-digit year, "M", a two-digit month, "D" and a
                     ' two-digit day. For example, day 7 of month 3 gives "...M03D07".
                     cdoItems.Period = "Y" & Format(myDateTime, "yy") & "M" & Format(myDateTime, "MM") & "D" & Format(intDay, "00")
@@ -191,7 +197,7 @@ Public Class WMCalendar
                 Dim myMonthDateTime As Date
 
 
-                myMonthDateTime = New Date(dtStartDate.Year, intMonth, 1)
+                myMonthDateTime = New Date(intYear, (intMonth - 1) Mod 12 + 1, 1)
                 ' The month key has no "D" part. Items found under it are appended after all of
                 ' that month's day items.
                 cdoItems.Period =

@@ -295,7 +295,8 @@ Public Class iPhoneConfiguration
                 xml.LoadXml(xmlTemplate)
 
                 'Only return protocols which are both available to iPhoneConfig and selected by the user
-                For Each element As XmlElement In xml.SelectNodes("//*[@protocol]")
+                'The matches are listed first: removing a node while the XPath result is walked ends the walk early
+                For Each element As XmlElement In xml.SelectNodes("//*[@protocol]").Cast(Of XmlElement).ToList()
                     Dim strProtocol As String = element.Attributes("protocol").Value
 
                     If Protocols.ContainsKey(strProtocol) Then
@@ -310,9 +311,9 @@ Public Class iPhoneConfiguration
 
             If blnValidProtocolsFound Then
                 strPayload = xml.OuterXml _
-                            .Replace("{EmailAddress}", EmailAddress) _
-                            .Replace("{Mailbox}", strMailbox) _
-                            .Replace("{DisplayName}", strMailbox) _
+                            .Replace("{EmailAddress}", System.Security.SecurityElement.Escape(EmailAddress)) _
+                            .Replace("{Mailbox}", System.Security.SecurityElement.Escape(strMailbox)) _
+                            .Replace("{DisplayName}", System.Security.SecurityElement.Escape(strMailbox)) _
                             .Replace("{Password}", System.Security.SecurityElement.Escape(Password))
 
                 'Fix issue where XmlDocument is writing values and attributes into DTD which weren't already in DTD

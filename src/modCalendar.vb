@@ -221,10 +221,11 @@ Public Module modCalendar
 
     If nRetval <> 0 Then
       Try
-        ' SelectItem returns 1 when the appointment exists. Any other result leaves the item
-        ' untouched, and that result is returned.
+        ' SelectItem returns 1 when the appointment exists. Any other result, or a throw (0),
+        ' leaves the item untouched, and that result is returned.
         nRetval = objStore.SelectItem(AppointmentID)
       Catch ex As Exception
+        nRetval = 0
       End Try
 
       If nRetval = 1 Then
@@ -361,8 +362,8 @@ Public Module modCalendar
         sBNPvCalendar = Appointments.AppointmentItem.ReplaceVCALPropertyValue(sBNPvCalendar, "DTSTART", sStartDate, False, False, False, False, sTZID)
         sBNPvCalendar = Appointments.AppointmentItem.ReplaceVCALPropertyValue(sBNPvCalendar, "DTEND", sEndDate, False, False, False, False, sTZID)
 
-        ' Update the last modified time.
-        Dim DateNow As Date = Now.AddMinutes(nLocalGMTOffset)
+        ' Update the last modified time, in UTC as the "Z" says.
+        Dim DateNow As Date = Date.UtcNow
         sStartDate = GetVCalTimeString(DateNow, True, "Z")
         sBNPvCalendar = Appointments.AppointmentItem.ReplaceVCALPropertyValue(sBNPvCalendar, "LAST-MODIFIED", sStartDate, False, False, False, False, "")
 

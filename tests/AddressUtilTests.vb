@@ -8,6 +8,7 @@ Public Class AddressUtilTests
         Assert.Equal("jo@example.org|Jo Bloggs", sEmail & "|" & sName)
         Assert.Equal(0, A.AddressUtil.ParseAddress("""Jo <jo@example.com>", sEmail, sName))
         Assert.Equal(0, A.AddressUtil.ParseAddress("jo@example.com>", sEmail, sName))
+        Assert.Equal(0, A.AddressUtil.ParseAddress(">jo@example.com<", sEmail, sName))
         Assert.Equal(0, A.AddressUtil.ParseAddress("jo", sEmail, sName))
         Assert.Equal(0, A.AddressUtil.ParseAddress("Jo <jo@example>", sEmail, sName))
     End Sub

@@ -47,6 +47,10 @@ Public Class CalendarTests
         Assert.Equal(1, oItem.SetHeader("X-Location", "Bäckerei"))
         Assert.Equal(1, oItem.SetHeader("Subject", "Übersicht ✓"))
         Assert.Equal("Bäckerei", oItem.GetHeader("X-Location"))
+        ' A new header whose value ends in a line break gets a line of its own.
+        Assert.Equal(1, oItem.SetHeader("X-Category", "Work" & vbCrLf))
+        Assert.Equal("Work", oItem.GetHeader("X-Category"))
+        Assert.Equal("Bäckerei", oItem.GetHeader("X-Location"))
         Assert.Equal("Übersicht ✓", oItem.GetHeader("Subject"))
         oItem.GetAppointmentItem(sID)
         Assert.Equal("Tschüß" & vbCrLf & vbCrLf & "bis dann", oItem.MessageBody)
@@ -107,6 +111,12 @@ Public Class CalendarTests
 
         Assert.Null(Calendar(#4/1/2024#, #4/30/2024#).ListAppointments(False))
         Assert.Null(Calendar(#4/1/2024#, #4/30/2024#).ListAppointmentsDV(False))
+
+        ' A range over the year end finds January's item; a second listing gives the same rows.
+        Dim sJanuary As String = Add("jo", "New year", #1/2/2025 9:00:00 AM#, #1/2/2025 10:00:00 AM#, "e")
+        Dim oCalendar As WMCalendar = Calendar(#12/1/2024#, #1/31/2025#)
+        Assert.Equal(sJanuary, oCalendar.ListAppointments(False).Tables(0).Rows.Cast(Of DataRow).Single()("Link"))
+        Assert.Equal(1, oCalendar.ListAppointmentsDV(False).Count)
     End Sub
 
     ' --- Moving a stored calendar item in time (UpdateAppointmentTime) ---
@@ -150,7 +160,7 @@ Public Class CalendarTests
         Assert.Contains("BEGIN:DAYLIGHT" & vbCrLf & "DTSTART:20240331T020000" & vbCrLf & "TZOFFSETFROM:+0100" & vbCrLf & "TZOFFSETTO:+0200" & vbCrLf & "RRULE:FREQ=YEARLY;BYMONTH=3;BYDAY=-1SU", sVCal)
         Assert.DoesNotContain("Old", sVCal)
         Dim dModified As Date = Date.ParseExact(PriraTo.modStrings.GetSubString(sVCal, "LAST-MODIFIED:", "Z"), "yyyyMMdd\THHmmss", Nothing)
-        Assert.InRange((Now.AddMinutes(-120) - dModified).TotalMinutes, -1, 2)
+        Assert.InRange((Date.UtcNow - dModified).TotalMinutes, -1, 2)
         Assert.Equal({"ExamplePO/cal \ WEBMAIL: MOD" & vbTab & "MSG" & vbTab & "ExamplePO" & vbTab & "cal" & vbTab & "Calendar" & vbTab & vbTab & "A1"}, Connections.Notify.Sent.ToArray())
     End Sub
 

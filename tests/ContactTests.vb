@@ -70,6 +70,9 @@ Public Class ContactTests
         Assert.Equal("0113 496 0000", oRead.GetProperty("C1", "PR_HOME_TELEPHONE_NUMBER"))
         Assert.Equal("2001-02-03T00:00:00", oRead.GetProperty("C1", "PR_BIRTHDAY"))
         Assert.Equal("", oRead.GetProperty("C1", "PR_GIVEN_NAME"))
+        ' No birthday posted at all: the stored one stays.
+        oRead = Post(oItem, New NameValueCollection From {{"PhoneP", "0113 496 0001"}})
+        Assert.Equal("2001-02-03T00:00:00", oRead.GetProperty("C1", "PR_BIRTHDAY"))
         ' An empty birthday clears it; SetVCARDProperties writes the same fields.
         Dim oDetails As New ContactProperties
         oDetails.SetFromCollection(New NameValueCollection From {{"NickName", "Jo"}, {"Birthday", ""}})

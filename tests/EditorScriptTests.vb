@@ -11,6 +11,12 @@ Public Class EditorScriptTests
         Assert.Contains("FTB_CommitData('freeTextBox');", Editor_GetValue(EditorSelection.FreeTextBox, "s"))
         Assert.Equal("window.document.getElementById('txtIdentitySignatureText').value = s;" & vbCrLf, Editor_SetValue(EditorSelection.Text, "s", "", "Identity"))
         Assert.Equal("ME_FTB_SetHTML('freeTextBox','Hi');" & vbCrLf, Editor_SetValue(EditorSelection.FreeTextBox, "", "Hi"))
+        ' A value with a quote and a line break stays one script string.
+        Assert.Equal("tinymce.get('txtSignatureText').setContent('Jo\u0027s\r\ndesk');" & vbCrLf, Editor_SetValue(EditorSelection.TinyMCE, "", "Jo's" & vbCrLf & "desk", "Signature"))
+        ' The FreeTextBox helper waits for an editor not yet there, then calls itself with the same values.
+        Dim sHelpers As String = Editor_FTB_Library()
+        Assert.Contains("if (window.FTB_API)", sHelpers)
+        Assert.Contains("window.setTimeout(function () { ME_FTB_SetHTML(ftbID, HTML); }, 1000);", sHelpers)
         Assert.Contains("tinymce.get('Body')", Editor_TinyMCE_SetHeight("Body", False, False))
     End Sub
 

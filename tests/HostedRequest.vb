@@ -8,6 +8,8 @@ Public Class HostedRequest
     Inherits SimpleWorkerRequest
     Private ReadOnly sMethod As String, aBody As Byte(), sContentType As String, sCookie As String
     Public ReadOnly Headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    ' Further request headers the client sends (name, value).
+    Public RequestHeaders As String()() = {}
 
     Public Sub New(ByVal sAppPath As String, ByVal sMethod As String, ByVal sPage As String, ByVal sQuery As String, ByVal oOutput As TextWriter, Optional ByVal sBody As String = "", Optional ByVal sContentType As String = "", Optional ByVal sCookie As String = Nothing)
         Me.New(sAppPath, sMethod, sPage, sQuery, oOutput, Text.Encoding.UTF8.GetBytes(sBody), sContentType, sCookie)
@@ -59,6 +61,10 @@ Public Class HostedRequest
             Case HeaderCookie : Return sCookie
         End Select
         Return MyBase.GetKnownRequestHeader(index)
+    End Function
+
+    Public Overrides Function GetUnknownRequestHeaders() As String()()
+        Return RequestHeaders
     End Function
 
     Public Overrides Function GetPreloadedEntityBody() As Byte()

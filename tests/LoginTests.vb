@@ -79,6 +79,13 @@ Public Class LoginTests
         Assert.True(oResult.bReportLoginFailure)
         Assert.NotEqual(True, oContext.Session("VALID"))
         Assert.Contains("Access from this region is denied. ClientIP=127.0.0.1, Country=GB", File.ReadAllText(Path.Combine(sConfig, "AUDIT.LOG")))
+        ' A forwarded-for header naming an address of no listed country changes nothing.
+        Dim oRequest As HostedRequest = HostedRequest.Form("/webmail", "login.aspx", "", "offset=60")
+        oRequest.RequestHeaders = {New String() {"X-Forwarded-For", "10.1.2.3"}}
+        oContext = HostedRequest.Context(oRequest)
+        Assert.Equal("10.1.2.3", oContext.Request.ServerVariables("HTTP_X_FORWARDED_FOR"))
+        Assert.False(Global.CylaTia.Login.ProcessLogin(oContext, New WebMailLoginResult, "jo@ExamplePO", "secret", "", "en", "", False, False, HttpRuntime.Cache))
+        Assert.Equal("GB", oContext.Session("Country_Code"))
         SystemOption.SetSystemOption(1, "ExamplePO", "Login-DeniedCountries", "", "")
 
         ' WebMail off for the mailbox.

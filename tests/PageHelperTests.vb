@@ -21,12 +21,13 @@ Public Class PageHelperTests
     <Fact>
     Public Sub CssAttributeIsReadFromTheClassLine()
         Dim sFile As String = Path.GetTempFileName()
-        File.WriteAllText(sFile, ".bar {" & vbCrLf & " color: red;" & vbCrLf & " width: 10px ;" & vbCrLf & "}" & vbCrLf & ".last { height: 5px;")
+        File.WriteAllText(sFile, ".bar {" & vbCrLf & " color: red;" & vbCrLf & " width: 10px ;" & vbCrLf & " top: 3px" & vbCrLf & "}" & vbCrLf & ".last { height: 5px;")
         Dim oCss As New CSS.CSS()
         oCss.Load(sFile)
         oCss.Load(sFile & ".missing")
         Assert.Equal("red", oCss.GetAttribute("bar", "color"))
         Assert.Equal("10px", oCss.GetAttribute(".bar", "width"))
+        Assert.Equal("3px", oCss.GetAttribute(".bar", "top"))
         Assert.Equal("", oCss.GetAttribute("bar", "margin"))
         Assert.Equal("", oCss.GetAttribute("last", "height"))
     End Sub

@@ -102,6 +102,15 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub AuthKeyPasswordMayHoldAColon()
+        Using oLogin As New Global.CylaTia.Login With {.UserName = "jo@ExamplePO"}
+            Assert.Equal(1L, oLogin.EditLogin("", -1, "se:cret", "", "", -1, -1, -1, ""))
+        End Using
+        Dim sKey As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("jo@ExamplePO:se:cret"))
+        Assert.Equal(Login.AuthResult.Authenticated, NewPage("AuthKey=" & Uri.EscapeDataString(sKey)).Authenticate())
+    End Sub
+
+    <Fact>
     Public Sub RememberedBareNameSignsInANewSession()
         Assert.Equal(Login.AuthResult.Authenticated, NewPage("Username=jo&Password=secret&PersistentLogin=on").Authenticate())
         Dim sCookie As String = "AuthenticationToken=" & oContext.Response.Cookies("AuthenticationToken").Value

@@ -62,6 +62,14 @@ Public Class TreeViewTests
         Assert.True(sHtml.IndexOf(">Inbox<") < sHtml.IndexOf(">Work<") AndAlso sHtml.IndexOf(">Work<") < sHtml.IndexOf(">Sent<"))
         Assert.Equal("a", oTree.SelectedItem.Key)
         Assert.Equal("Mail/Inbox", oTree.SelectedItem.FullPath)
+
+        ' Nodes that open the tree through their own link: one "?" in each link, whatever came before
+        oTree = NewTree(Lines)
+        oTree.Nodes("r").URLNavigateTree = True
+        oTree.Nodes("a").URLNavigateTree = True
+        sHtml = Render(oTree, "")
+        Assert.Equal("tree.aspx?&sNode=a&Exp=Y", oTree.Nodes("a").URL)
+        Assert.Contains("HREF=""tree.aspx?sNode=r&Exp=Y""", sHtml)
     End Sub
 
     <Fact>

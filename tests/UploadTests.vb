@@ -48,6 +48,8 @@ Public Class UploadTests
         Assert.Equal("ab.txt", oUpload.InternalFileName)
         oUpload.InternalFileName = "x/y.MAI"
         Assert.Equal("", oUpload.InternalFileName)
+        ' With only the server name set, the client name is the server name.
+        Assert.Equal("s.MAI", New CylaTia.FileUpload With {.InternalFileName = "s.MAI"}.FileName)
     End Sub
 
     <Fact>

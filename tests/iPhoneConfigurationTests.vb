@@ -76,6 +76,10 @@ Public Class iPhoneConfigurationTests
         Dim oDoc As XmlDocument = Parse(iPhoneConfiguration.GetConfiguration("info@example.com", "pw", Picked("ActiveSync"), "localhost", 80, False))
         Assert.Equal("info@example.com", PlistValue(oDoc, "EmailAddress"))
         Assert.Equal("jo", PlistValue(oDoc, "UserName"))
+        ' A later service alone, and an address holding "&".
+        oDoc = Parse(iPhoneConfiguration.GetConfiguration("j&o@example.com", "pw", Picked("CalDAV"), "localhost", 80, False))
+        Assert.Equal("j&o", PlistValue(oDoc, "CalDAVUsername"))
+        Assert.Equal(1, oDoc.SelectNodes("/plist/dict/array/dict").Count)
         ' A domain not served here, and one with no settings stored.
         Dim sMessage As String = ""
         Assert.Equal("", iPhoneConfiguration.GetConfiguration("jo@elsewhere.example", "pw", Picked("ActiveSync"), "localhost", 80, False, sMessage))

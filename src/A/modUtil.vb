@@ -31,10 +31,11 @@ Module AddressUtil
     lLeftBracket = InStr(1, sAddress, "<")
     lRightBracket = InStr(1, sAddress, ">")
 
-    ' The result is -1 for valid and 0 for invalid. A lone bracket or an unclosed quote gives 0.
+    ' The result is -1 for valid and 0 for invalid. A lone bracket, a ">" before the "<" or an
+    ' unclosed quote gives 0.
     ParseAddress = -1
 
-    If (lLeftBracket > 0) And (lRightBracket > 0) Then
+    If (lLeftBracket > 0) And (lRightBracket > lLeftBracket) Then
       sEmail = Mid(sAddress, lLeftBracket + 1, lRightBracket - lLeftBracket - 1)
 
       ' Check if address is valid

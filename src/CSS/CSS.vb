@@ -36,11 +36,11 @@ Public Class CSS
                     lngPos = lngPos + Len(AttributeName)
                     lngEnd = InStr(lngPos, CSSBuffer, vbCrLf)
                     If lngPos > 0 Then
-                        ' lngPos points at the colon, and the length stops one character before
-                        ' CR. For example, "color: red;" + CRLF at position 1 gives colon 6 and CR
-                        ' 12, so Mid(7, 4) is " red", which becomes "red". Without a following
-                        ' CRLF the length is negative, and the result is "".
-                        GetAttribute = Replace(Trim(Mid(CSSBuffer, lngPos + 1, lngEnd - lngPos - 2)), ";", "")
+                        ' lngPos points at the colon, and the length stops at CR. For example,
+                        ' "color: red;" + CRLF at position 1 gives colon 6 and CR 12, so Mid(7, 5)
+                        ' is " red;", which becomes "red"; "color: red" + CRLF gives "red" too.
+                        ' Without a following CRLF the length is negative, and the result is "".
+                        GetAttribute = Trim(Replace(Mid(CSSBuffer, lngPos + 1, lngEnd - lngPos - 1), ";", ""))
                     End If
                 End If
             End If

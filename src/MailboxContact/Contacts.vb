@@ -105,6 +105,7 @@ Public Class ContactProperties
 
         Me.sBirthday = oItems("Birthday")
         Me.sPhotoFileName = oItems("Photo")
+        Return True
     End Function
 End Class
 
@@ -297,15 +298,15 @@ Public Class Contacts
         End If
 
         ' Birthday is expected as year-month-day split on "-", for example "1980-07-15" gives 15
-        ' July 1980. Nothing or "" clears it. A malformed value throws, the exception is
-        ' swallowed, and the stored birthday is left unchanged, while every property written above
-        ' stays written.
+        ' July 1980. "" clears it, and Nothing leaves it, as for the other fields. A malformed value
+        ' throws, the exception is swallowed, and the stored birthday is left unchanged, while every
+        ' property written above stays written.
         Try
             If Not (oDetails.sBirthday Is Nothing) And Not (oDetails.sBirthday = "") Then
                 Dim DateParts() As String = Split(oDetails.sBirthday, "-")
                 Dim dtBirthday As New DateTime(CInt(DateParts(0)), CInt(DateParts(1)), CInt(DateParts(2)))
                 oStoreItem.SetProperty(ItemID, "PR_BIRTHDAY", dtBirthday, -1)
-            Else
+            ElseIf oDetails.sBirthday IsNot Nothing Then
                 oStoreItem.SetProperty(ItemID, "PR_BIRTHDAY", "", -1)
             End If
         Catch ex As Exception

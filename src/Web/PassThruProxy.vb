@@ -23,7 +23,7 @@ Public Class PassThruProxy
 
         ReadOnly Property IsCompleted As Boolean Implements IAsyncResult.IsCompleted
             Get
-                Dim ls As Boolean = False
+                Dim ls As Boolean = bIsCompleted
 
                 IsCompleted = ls
             End Get
@@ -324,7 +324,9 @@ Public Class PassThruProxy
                     Catch wex As WebException
                         ' A refused connection becomes 503, any HTTP error status from the target
                         ' becomes 403, and everything else becomes 500 with the status name as its
-                        ' description. X-MEStatus repeats the description for client scripts.
+                        ' description. X-MEStatus repeats the description for client scripts. An
+                        ' error status's response is closed too, giving its connection back.
+                        If wex.Response IsNot Nothing Then wex.Response.Close()
                         If wex.Status = WebExceptionStatus.ConnectFailure Then
                             oCtx.Context.Response.StatusDescription = "503 Gateway Timeout"
                             oCtx.Context.Response.StatusCode = 503
@@ -366,6 +368,8 @@ Public Class PassThruProxy
             Try
                 ProxyResponse = ProxyRequest.GetResponse()
             Catch wex As WebException
+                ' An error status's response is closed, giving its connection back.
+                If wex.Response IsNot Nothing Then wex.Response.Close()
                 If wex.Status = WebExceptionStatus.ConnectFailure Then
                     oResponse.StatusDescription = "503 Gateway Timeout"
                     oResponse.StatusCode = 503

@@ -65,7 +65,9 @@ Public Class Utilities
 
         Try
             oServiceController = New ServiceController(sServiceName)
-            Return (oServiceController.Status = ServiceControllerStatus.Running)
+            Using oServiceController
+                Return (oServiceController.Status = ServiceControllerStatus.Running)
+            End Using
 
         Catch ex As Exception
             Return bDefaultState
@@ -262,8 +264,8 @@ Public Class Utilities
     Public Shared Function IsTouchClient(sUserAgent As String) As Boolean
 
         ' Upper-casing makes the substring checks case-insensitive, so any agent containing one of
-        ' these tokens counts as touch.
-        sUserAgent = sUserAgent.ToUpperInvariant()
+        ' these tokens counts as touch. No agent at all counts as none of them.
+        sUserAgent = If(sUserAgent, "").ToUpperInvariant()
 
         If sUserAgent.Contains("IPHONE") Then
             Return True

@@ -415,7 +415,7 @@ Public Module Configuration
     ' Set the HTML for the editor WITHOUT triggering a keyup change flag
     sScript &= "function ME_FTB_SetHTML(ftbID, HTML)" & vbCrLf
     sScript &= "{" & vbCrLf
-    sScript &= "    if (FTB_API)" & vbCrLf
+    sScript &= "    if (window.FTB_API)" & vbCrLf
     sScript &= "    {" & vbCrLf
     sScript &= "        if (window.FTB_API[ftbID])" & vbCrLf
     sScript &= "        {" & vbCrLf
@@ -425,9 +425,9 @@ Public Module Configuration
     sScript &= "    }" & vbCrLf
     sScript &= "    else" & vbCrLf
     sScript &= "    {" & vbCrLf
-    ' While FTB_API is not set, this retries every 1000 ms. The function only returns 1 once the
-    ' instance's SetHtml has run.
-    sScript &= "        window.setTimeout(""ME_FTB_SetHTML('"" + ftbID + ""','"" + HTML + ""');"", 1000);" & vbCrLf
+    ' While FTB_API is not set, this retries every 1000 ms with the same arguments, passed as
+    ' values, not spliced into code. The function only returns 1 once the instance's SetHtml has run.
+    sScript &= "        window.setTimeout(function () { ME_FTB_SetHTML(ftbID, HTML); }, 1000);" & vbCrLf
     sScript &= "    }" & vbCrLf
     sScript &= "}" & vbCrLf
 
@@ -511,9 +511,9 @@ Public Module Configuration
     ' A non-empty sVariableName is emitted as a script expression and evaluated in the browser.
     Dim sText As String = sVariableName
     If String.IsNullOrEmpty(sVariableName) Then
-      ' An empty variable name means sValue is used as a single-quoted script literal instead. For
-      ' example, "Hi" gives setContent('Hi').
-      sText = "'" & sValue & "'"
+      ' An empty variable name means sValue is used as a single-quoted script literal instead,
+      ' its quotes and line breaks escaped. For example, "Hi" gives setContent('Hi').
+      sText = "'" & System.Web.HttpUtility.JavaScriptStringEncode(sValue) & "'"
     End If
 
     Select Case InstanceName

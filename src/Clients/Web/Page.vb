@@ -46,7 +46,8 @@ Public Class Page
                 Dim Bytes() As Byte = Convert.FromBase64String(Request("AuthKey"))
                 Dim Credentials() As String
                 Dim Key As String = System.Text.Encoding.UTF8.GetString(Bytes)
-                Credentials = Key.Split(":")
+                ' Only the first colon separates the user name; the password may hold more.
+                Credentials = Key.Split(New Char() {":"c}, 2)
 
                 If (Credentials.Length = 2) Then
                     Result = New System.Net.NetworkCredential(Credentials(0), Credentials(1))
@@ -86,6 +87,7 @@ Public Class Page
 
                     If (Not _ValidSecurityTokenProvided) Then
                         PersistentLoginCookie.Expires = Date.Now
+                        Response.Cookies.Set(PersistentLoginCookie)
                     End If
                 End If
             End If
@@ -107,6 +109,7 @@ Public Class Page
         If (Not PersistentLoginCookie Is Nothing) Then
             WebSecurityTokenRepository.DiscardToken(PersistentLoginCookie("Token"), PersistentLoginCookie("Mailbox"), PersistentLoginCookie("Postoffice"))
             PersistentLoginCookie.Expires = Date.Now
+            Response.Cookies.Set(PersistentLoginCookie)
         End If
     End Sub
 

@@ -192,8 +192,8 @@ Public Class MEDAVHandler
 
                     Try
 
-                        ' Proxy failures on PUT are swallowed and only logged, unlike GET where
-                        ' they propagate.
+                        ' A proxy failure on PUT is answered 403 and logged, unlike GET where it
+                        ' propagates.
                         PassThruProxy.ProcessRequest(req, resp, sReverseProxyAddress, validatedCredential)
 
                     Catch ex As Exception
@@ -207,6 +207,8 @@ Public Class MEDAVHandler
                         Catch ex2 As Exception
 
                         End Try
+
+                        ForbiddenResponse(resp)
 
                     End Try
 
