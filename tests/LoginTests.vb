@@ -84,7 +84,8 @@ Public Class LoginTests
         oRequest.RequestHeaders = {New String() {"X-Forwarded-For", "10.1.2.3"}}
         oContext = HostedRequest.Context(oRequest)
         Assert.Equal("10.1.2.3", oContext.Request.ServerVariables("HTTP_X_FORWARDED_FOR"))
-        Assert.False(Global.CylaTia.Login.ProcessLogin(oContext, New WebMailLoginResult, "jo@ExamplePO", "secret", "", "en", "", False, False, HttpRuntime.Cache))
+        SignIn(oContext, "jo@ExamplePO", "secret", bResult:=bResult)
+        Assert.False(bResult)
         Assert.Equal("GB", oContext.Session("Country_Code"))
         SystemOption.SetSystemOption(1, "ExamplePO", "Login-DeniedCountries", "", "")
 
