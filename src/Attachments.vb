@@ -1,4 +1,3 @@
-Imports CylaTia.MIME
 Imports CylaTia.Messages.MailMessage
 Imports System.Web
 Imports System.Linq
@@ -94,14 +93,14 @@ Public Class Attachments
             ' When the draft cannot be loaded, it is first saved with an empty div body so the
             ' attachments have a message to go into.
             If Not blnMessageExists Then
-                CType(oMessage, MIMEMessage).SetBodyHTML("<div></div>", True, "utf-8")
+                oMessage.SetBodyHTML("<div></div>", True, "utf-8")
                 oMessage.Save(False, 0)
             End If
 
             Dim oAttachments As New List(Of CylaTia.Messages.MailMessage.AttachmentDetails)
 
             Try
-                iRet = CInt(oMessage.AddAttachments(oRequest, oAttachments))
+                iRet = oMessage.AddAttachments(oRequest, oAttachments)
                 If iRet = 1 Then
                     oResponse.ContentType = "application/json"
                     oResponse.Write(Newtonsoft.Json.JsonConvert.SerializeObject(oAttachments))

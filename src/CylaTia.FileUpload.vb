@@ -285,8 +285,6 @@ saveError:
 
         Dim sFileToWrap As String = Path & FileToWrap
 
-        Dim fi As System.IO.FileInfo
-        fi = New IO.FileInfo(sFileToCreate)
         Dim fsWriter As System.IO.FileStream = New System.IO.FileStream(sFileToCreate, IO.FileMode.Create, IO.FileAccess.Write)
 
         Dim sw As New StreamWriter(fsWriter)
@@ -318,7 +316,7 @@ saveError:
         ' VB array bounds are inclusive, so this holds Length+1 bytes. The −1 below encodes
         ' exactly the file bytes, e.g. 3 bytes → 4 base64 characters.
         Dim bBuf() As Byte = New Byte(fsReader.Length) {}
-        Dim lReadCount As Long = fsReader.Read(bBuf, 0, fsReader.Length)
+        fsReader.Read(bBuf, 0, fsReader.Length)
         fsReader.Close()
 
         Dim sB64 As String

@@ -103,13 +103,9 @@ Public Class Features
         Dim NextLine As String
         Dim steTranslateLine As IO.StreamReader
         Dim nLen As Long
-        Dim nPos As Integer
         Dim sOut As String
         Dim sFlagFile As String
         Dim bInclude As Boolean
-        Dim astrParts() As String
-        Dim acount As Integer
-        Dim astrData() As String
         Dim sValue As String = ""
 
         ' defaults
@@ -182,9 +178,7 @@ errorh:
         Dim bInclude As Boolean
         Dim nDestIndex As Integer
         Dim sStartup As String = ""
-        Dim acount As Integer
         Dim DataList As SortedList
-        Dim temp As String
 
         Dim baDest() As Byte = Nothing
 
@@ -446,8 +440,6 @@ errorh:
         ' An empty skin name never exists. The skin is valid if style.aspx or me.css is present
         ' under <DLL directory>\NetWebMail\<base>\skins\<skin>.
         If String.IsNullOrEmpty(SkinName) Then Return False
-
-        Dim sSkinList As String
 
         Dim sInstallDirectory As String = WebMail.Configuration.GetDLLDirectory()
         Dim sPath = sInstallDirectory & "\NetWebMail\" & BaseName & "\skins\" & SkinName & "\style.aspx"

@@ -407,9 +407,6 @@ Public Class Login
 
                             WebRequest.SetSessionKey(hc.Request, hc.Response, hc.Session("ME_SID"))
 
-                            'Store the request object in our cache
-                            Dim oWebRequest As New WebRequest
-
                             ' Get the section specified by the context, and read the Timeout attribute 
                             Dim section As Object = System.Web.Configuration.WebConfigurationManager.GetSection("system.web/sessionState")
 

@@ -34,13 +34,7 @@ Public Class Options
 
     Public Shared Function WriteSetting(ByVal Server As System.Web.HttpServerUtility, ByVal sSettingValue As Object) As String
 
-        Dim sSetValue As String
-
-        sSetValue = CStr(sSettingValue)
-
-        sSetValue = Server.HtmlEncode(sSetValue)
-
-        Return sSetValue
+        Return Server.HtmlEncode(CStr(sSettingValue))
 
     End Function
 

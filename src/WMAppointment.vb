@@ -41,7 +41,6 @@ Public Class WMAppointment
     Public Function MoveAppointment(NewStartDate, NewFinishDate) As Integer
         Dim oAppointmetType As modCalendar.AppointmentType
         Dim lResult As Integer
-        Dim oAppointmentItem As New CylaTia.Appointments.AppointmentItem
         Dim oItem As New WMAppointmentItem
         ' A move is a remove then an add under the same MessageID, and StartDate and FinishDate
         ' hold the shifted values afterwards. The remove also deletes the item, so it is read

@@ -354,7 +354,6 @@ Public Class WMCalendar
     Private Function BuildCalendar(dtStartDate As Date, dtFinishDate As Date, ByRef dtAppointments() As TAppointment, ByRef dtCalendar() As TInterval) As Integer
         Dim dtIntervalStartDate As Date
         Dim dtIntervalFinishDate As Date
-        Dim dtNextIntervalDate As Date
         Dim intIntervalStartIndex As Integer
         Dim intIntervalFinishIndex As Integer
         Dim intIntervalIndex As Integer

@@ -6,7 +6,6 @@ Public Class WebPath
     ''' </summary>
     Private Const FORMS_WORD_LEN As Long = 5
     Private Const FORMS_WORD As String = "Forms"
-    Private vDirNameName As String = Nothing
 
     Public Function GetFormsWebPath(ByVal oRequest As System.Web.HttpRequest) As String
         ' The <language>\Forms in the webmail root dir needs to be correctly set
@@ -25,7 +24,7 @@ Public Class WebPath
 
             ' InStr is 1-based, so Index + 5 keeps "Forms" and the character after it. For
             ' example, "/webmail/en/Forms/x.aspx" gives Index 13 and returns "/webmail/en/Forms/".
-            Return Left(WebPath, CType(Index + FORMS_WORD_LEN, Integer))
+            Return Left(WebPath, Index + FORMS_WORD_LEN)
         End If
 
         Return Nothing
@@ -47,7 +46,7 @@ Public Class WebPath
 
             ' The same path gives "/webmail/en/". When "Forms" is absent or starts the path, "."
             ' is returned instead.
-            Return Left(WebPath, CType(Index - 1, Integer))
+            Return Left(WebPath, Index - 1)
         End If
 
         Return "."

@@ -233,7 +233,6 @@ Public Module modCalendar
         ' Read the old start before PR_START_DATE is overwritten below, because the recurrence
         ' mask adjustments need the previous stored start.
         Dim dtExistingStartDate As Date = objStore.GetProperty(AppointmentID, "PR_START_DATE")
-        Dim objAppointmentItem As CylaTia.Appointments.AppointmentItem
         Dim LocaleInteropTimeZoneInfo As InteropTimeZoneInfo
 
         ' All-day events keep the local times unconverted.
@@ -250,7 +249,6 @@ Public Module modCalendar
         If objStore.GetProperty(AppointmentID, "PR_BNP_IsRecurring") = "-1" Then
 
           Dim sChangedStartDate As Date = New Date()
-          Dim sChangedEndDate As Date = New Date()
           Dim sChangedRecurrenceStartDate As Date
 
           sChangedStartDate = sExistingStartDateIsoFormat.AddMinutes(-1 * nLocalGMTOffset)
@@ -262,8 +260,6 @@ Public Module modCalendar
 
           If Not IsAllDayEvent Then
             ' Check if we changed day - and adjust the mask accordingly.
-            Dim oAppointmentItems = New AppointmentItems()
-
             Try
               nDOWMask = objStore.GetProperty(AppointmentID, "PR_BNP_RecurrenceDayOfWeekMask")
               ' The first call uses the previous start with the negated offset and the second uses
@@ -309,7 +305,6 @@ Public Module modCalendar
 
         sBNPvCalendar = objStore.GetProperty(AppointmentID, "PR_BNP_vCalendar")
 
-        objAppointmentItem = New CylaTia.Appointments.AppointmentItem
         LocaleInteropTimeZoneInfo = CylaTia.Administration.modTimeZone.GetTimeZonebyID(sTimeZoneID)
         Dim DateIsUTC As Boolean = True
 
@@ -519,7 +514,6 @@ Public Module modCalendar
   Public Function GetCultureList() As SortedDictionary(Of String, String)
     Dim dic As New SortedDictionary(Of String, String)
     Dim objCulture As System.Globalization.CultureInfo
-    Dim Iserror As Exception
 
     Try
       For Each objCulture In System.Globalization.CultureInfo.GetCultures(System.Globalization.CultureTypes.SpecificCultures)
@@ -527,7 +521,6 @@ Public Module modCalendar
         If Not dic.ContainsKey(objCulture.EnglishName) Then dic.Add(objCulture.EnglishName, objCulture.Name)
       Next
     Catch ex As Exception
-      Iserror = ex
     End Try
     Return dic
   End Function

@@ -197,10 +197,10 @@ Public Class Contacts
             oStoreItem.SetProperty(ItemID, "PR_EMAIL_ADDRESS", oDetails.sEmail, -1)
         End If
         If oDetails.sEmailWork IsNot Nothing Then
-            iResult = CInt(oStoreItem.SetProperty(ItemID, "PR_BNP_EMail2Address", oDetails.sEmailWork, -1))
+            iResult = oStoreItem.SetProperty(ItemID, "PR_BNP_EMail2Address", oDetails.sEmailWork, -1)
         End If
         If oDetails.sEmailOther IsNot Nothing Then
-            iResult = CInt(oStoreItem.SetProperty(ItemID, "PR_BNP_EMail3Address", oDetails.sEmailOther, -1))
+            iResult = oStoreItem.SetProperty(ItemID, "PR_BNP_EMail3Address", oDetails.sEmailOther, -1)
         End If
         If oDetails.sPhoneW IsNot Nothing Then
             oStoreItem.SetProperty(ItemID, "PR_OFFICE_TELEPHONE_NUMBER", oDetails.sPhoneW, -1)

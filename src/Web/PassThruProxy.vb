@@ -23,9 +23,7 @@ Public Class PassThruProxy
 
         ReadOnly Property IsCompleted As Boolean Implements IAsyncResult.IsCompleted
             Get
-                Dim ls As Boolean = bIsCompleted
-
-                IsCompleted = ls
+                Return bIsCompleted
             End Get
         End Property
 
@@ -37,9 +35,7 @@ Public Class PassThruProxy
 
         ReadOnly Property CompletedSynchronously As Boolean Implements IAsyncResult.CompletedSynchronously
             Get
-                Dim ls As Boolean = True
-
-                CompletedSynchronously = ls
+                Return True
             End Get
         End Property
 

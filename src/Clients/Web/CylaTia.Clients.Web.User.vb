@@ -41,10 +41,9 @@ Public Class User
     ''' Always returns True; nothing is validated.
     ''' </summary>
     Public Function SetCredentials(sUserName As String, sPassword As String) As Boolean
-        Dim bRet As Boolean = True
         _UserName = sUserName
         _Password = sPassword
-        Return bRet
+        Return True
     End Function
 
     Public Property Mailbox() As String

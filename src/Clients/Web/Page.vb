@@ -32,9 +32,7 @@ Public Class Page
     End Function
 
     Public Function ParseRequestArgument(ByVal sId As String, Optional ByVal Shape As SessionValidation.ArgumentShape = SessionValidation.ArgumentShape.Generic, Optional ByVal sDefault As String = "") As String
-        Dim sArg As String = ""
-        sArg = SessionValidation.ParseArgument(Request(sId), Shape, sDefault, True)
-        Return sArg
+        Return SessionValidation.ParseArgument(Request(sId), Shape, sDefault, True)
     End Function
 
 
@@ -157,7 +155,6 @@ Public Class Page
             LoginLib.UserName = Username
 
             If (Not Username.Contains("@")) Then
-                Dim oFeatures As New Features
                 Dim sPostOffice As String
 
                 sPostOffice = Features.GetSitePostoffice(Me.SiteName)
