@@ -389,11 +389,11 @@ Public Class Login
                             hc.Session("SkinName") = sSkin
 
                             'Capturing the time off set here so it is set globally to ( hopefully ) fix sign in from the login screen
-                            Dim oOffSet As String = SessionValidation.ParseArgument(hc.Request, "offset", SessionValidation.ArgumentShape.Numeric, "", True)
+                            Dim sOffset As String = SessionValidation.ParseArgument(hc.Request, "offset", SessionValidation.ArgumentShape.Numeric, "", True)
                             ' A numeric "offset" argument wins. Otherwise the posted form field is
                             ' used, defaulting to 0.
-                            If Not String.IsNullOrEmpty(oOffSet) Then
-                                hc.Session("offset") = oOffSet
+                            If Not String.IsNullOrEmpty(sOffset) Then
+                                hc.Session("offset") = sOffset
                             Else
                                 hc.Session("offset") = SessionValidation.ParseArgument(hc.Request.Form("offset"), SessionValidation.ArgumentShape.Alpha0To9, 0, True)
                             End If

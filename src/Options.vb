@@ -135,7 +135,7 @@ Public Class Options
     End Function
 
     Public Shared Function GetReplyAddress(ByVal Postoffice As String, ByVal User As String) As String
-        Dim lLei As Long
+        Dim lResult As Long
         Dim sSO As String
 
         On Error Resume Next
@@ -153,9 +153,9 @@ Public Class Options
                     .Scope = ""
                     .Status = -1
 
-                    lLei = .FindFirstAddressMap
+                    lResult = .FindFirstAddressMap
 
-                    If (lLei = 1) Then
+                    If (lResult = 1) Then
                         sSO = Common.StripAddress(.SourceAddress)
                     End If
 

@@ -12,34 +12,34 @@ Public Class WMAppointment
 #Region "Members"
 
     Public Function AddAppointment() As Integer
-        Dim oAppointmetType As modCalendar.AppointmentType
+        Dim oAppointmentType As modCalendar.AppointmentType
 
         ' A new ID is a GUID plus ".MAI"; it is copied to MessageID only after the store call.
-        oAppointmetType.MessageID = StoreLibrary.getGUID() & ".MAI"
-        oAppointmetType.StartDate = StartDate
-        oAppointmetType.Postoffice = Postoffice
-        oAppointmetType.Mailbox = Mailbox
-        oAppointmetType.FinishDate = FinishDate
+        oAppointmentType.MessageID = StoreLibrary.getGUID() & ".MAI"
+        oAppointmentType.StartDate = StartDate
+        oAppointmentType.Postoffice = Postoffice
+        oAppointmentType.Mailbox = Mailbox
+        oAppointmentType.FinishDate = FinishDate
         ' CInt(TimezoneOffset) throws on non-numeric text; the sign is flipped, so "60" is applied
         ' as -60 minutes.
-        oAppointmetType.StartDate = ApplyTimeZoneOffsetToDate(CDate(oAppointmetType.StartDate), "", CInt(TimezoneOffset) * -1)
-        oAppointmetType.FinishDate = ApplyTimeZoneOffsetToDate(CDate(oAppointmetType.FinishDate), "", CInt(TimezoneOffset) * -1)
-        AddAppointment = modCalendar.AddAppointment(oAppointmetType)
+        oAppointmentType.StartDate = ApplyTimeZoneOffsetToDate(CDate(oAppointmentType.StartDate), "", CInt(TimezoneOffset) * -1)
+        oAppointmentType.FinishDate = ApplyTimeZoneOffsetToDate(CDate(oAppointmentType.FinishDate), "", CInt(TimezoneOffset) * -1)
+        AddAppointment = modCalendar.AddAppointment(oAppointmentType)
         MakeFolderDirty(Postoffice, Mailbox, "", "\Calendar")
-        MessageID = oAppointmetType.MessageID
+        MessageID = oAppointmentType.MessageID
     End Function
 
     Public Function RemoveAppointment() As Integer
-        Dim oAppointmetType As modCalendar.AppointmentType
-        oAppointmetType.MessageID = MessageID
-        oAppointmetType.Postoffice = Postoffice
-        oAppointmetType.Mailbox = Mailbox
-        RemoveAppointment = modCalendar.RemoveAppointment(oAppointmetType)
+        Dim oAppointmentType As modCalendar.AppointmentType
+        oAppointmentType.MessageID = MessageID
+        oAppointmentType.Postoffice = Postoffice
+        oAppointmentType.Mailbox = Mailbox
+        RemoveAppointment = modCalendar.RemoveAppointment(oAppointmentType)
         MakeFolderDirty(Postoffice, Mailbox, "", "\Calendar")
     End Function
 
     Public Function MoveAppointment(NewStartDate, NewFinishDate) As Integer
-        Dim oAppointmetType As modCalendar.AppointmentType
+        Dim oAppointmentType As modCalendar.AppointmentType
         Dim lResult As Integer
         Dim oItem As New WMAppointmentItem
         ' A move is a remove then an add under the same MessageID, and StartDate and FinishDate
@@ -47,19 +47,19 @@ Public Class WMAppointment
         ' first and written back with the new times.
         NewStartDate = ApplyTimeZoneOffsetToDate(CDate(NewStartDate), "", CInt(TimezoneOffset) * -1)
         NewFinishDate = ApplyTimeZoneOffsetToDate(CDate(NewFinishDate), "", CInt(TimezoneOffset) * -1)
-        oAppointmetType.MessageID = MessageID
-        oAppointmetType.Postoffice = Postoffice
-        oAppointmetType.Mailbox = Mailbox
+        oAppointmentType.MessageID = MessageID
+        oAppointmentType.Postoffice = Postoffice
+        oAppointmentType.Mailbox = Mailbox
         oItem.Postoffice = Postoffice
         oItem.Mailbox = Mailbox
         oItem.MessageID = MessageID
         oItem.GetAppointmentItem(MessageID)
-        modCalendar.RemoveAppointment(oAppointmetType)
+        modCalendar.RemoveAppointment(oAppointmentType)
         StartDate = NewStartDate
         FinishDate = NewFinishDate
-        oAppointmetType.StartDate = StartDate
-        oAppointmetType.FinishDate = FinishDate
-        lResult = modCalendar.AddAppointment(oAppointmetType)
+        oAppointmentType.StartDate = StartDate
+        oAppointmentType.FinishDate = FinishDate
+        lResult = modCalendar.AddAppointment(oAppointmentType)
         oItem.UpdateAppointmentItem()
         oItem.SetHeader("X-StartTime", CDate(StartDate).ToString("HH:mm dd MMM, yyyy"))
         oItem.SetHeader("X-FinishTime", CDate(FinishDate).ToString("HH:mm dd MMM, yyyy"))

@@ -122,7 +122,7 @@ Public Class WMCalendar
         Dim intYear As Integer
         Dim intMonth As Integer
         Dim intDay As Integer
-        Dim cdoItems As New CylaTia.Administration.AppointmentItems
+        Dim appointmentItems As New CylaTia.Administration.AppointmentItems
         Dim sAppointmentID As String
 
         Dim myAppointmentItem As New WMAppointmentItem
@@ -131,14 +131,14 @@ Public Class WMCalendar
 
         myAppointmentItem.Postoffice = Postoffice
         myAppointmentItem.Mailbox = Mailbox
-        cdoItems.Host = ""
-        cdoItems.SetHost()
+        appointmentItems.Host = ""
+        appointmentItems.SetHost()
 
-        cdoItems.Mailbox = Mailbox
-        cdoItems.Postoffice = Postoffice
-        cdoItems.SetHost()
+        appointmentItems.Mailbox = Mailbox
+        appointmentItems.Postoffice = Postoffice
+        appointmentItems.SetHost()
 
-        cdoItems.MessageID = ""
+        appointmentItems.MessageID = ""
 
         ' Each listing starts afresh, so a second call does not append the same items again.
         AppointmentCount = 0
@@ -154,30 +154,30 @@ Public Class WMCalendar
                     myDateTime = New Date(intYear, (intMonth - 1) Mod 12 + 1, intDay)
                     ' The day key is "Y", a two-digit year, "M", a two-digit month, "D" and a
                     ' two-digit day. For example, day 7 of month 3 gives "...M03D07".
-                    cdoItems.Period = "Y" & Format(myDateTime, "yy") & "M" & Format(myDateTime, "MM") & "D" & Format(intDay, "00")
+                    appointmentItems.Period = "Y" & Format(myDateTime, "yy") & "M" & Format(myDateTime, "MM") & "D" & Format(intDay, "00")
 
-                    If cdoItems.FindFirstAppointment() = 1 Then
+                    If appointmentItems.FindFirstAppointment() = 1 Then
                         Do
-                            newSeconds = cdoItems.StartTime
+                            newSeconds = appointmentItems.StartTime
 
                             dtStartDateTime = modCalendar.ConvertFromUnixDate(CInt(newSeconds))
-                            dtFinishDateTime = modCalendar.ConvertFromUnixDate(cdoItems.FinishTime)
+                            dtFinishDateTime = modCalendar.ConvertFromUnixDate(appointmentItems.FinishTime)
 
                             ' A finish earlier than the start is replaced by start plus 3600
                             ' seconds (one hour) and written back to the store through
                             ' EditAppointment, so the stored item is changed by this read. For
                             ' example, a start of 1000 gives a new finish of 4600.
                             If dtStartDateTime > dtFinishDateTime Then
-                                newFinishSeconds = cdoItems.StartTime + 3600
-                                cdoItems.EditAppointment(cdoItems.Postoffice, cdoItems.Mailbox, cdoItems.MessageID, cdoItems.StartTime, CInt(newFinishSeconds), cdoItems.Period)
+                                newFinishSeconds = appointmentItems.StartTime + 3600
+                                appointmentItems.EditAppointment(appointmentItems.Postoffice, appointmentItems.Mailbox, appointmentItems.MessageID, appointmentItems.StartTime, CInt(newFinishSeconds), appointmentItems.Period)
 
                                 ' The in-memory FinishTime is also set so the row below uses the
                                 ' corrected finish rather than the one first read.
-                                cdoItems.FinishTime = CInt(newFinishSeconds)
-                                dtFinishDateTime = modCalendar.ConvertFromUnixDate(cdoItems.FinishTime)
+                                appointmentItems.FinishTime = CInt(newFinishSeconds)
+                                dtFinishDateTime = modCalendar.ConvertFromUnixDate(appointmentItems.FinishTime)
                             End If
 
-                            sAppointmentID = cdoItems.MessageID
+                            sAppointmentID = appointmentItems.MessageID
 
                             AppointmentCount = AppointmentCount + 1
                             ReDim Preserve dtAppointments(AppointmentCount - 1)
@@ -189,8 +189,8 @@ Public Class WMCalendar
                             myAppointmentItem.MessageID = sAppointmentID
                             dtAppointments(AppointmentCount - 1).Description = myAppointmentItem.GetHeader("Subject")
 
-                            cdoItems.MessageID = ""
-                        Loop While cdoItems.FindNextAppointment() = 1
+                            appointmentItems.MessageID = ""
+                        Loop While appointmentItems.FindNextAppointment() = 1
                     End If
                 Next
 
@@ -200,15 +200,15 @@ Public Class WMCalendar
                 myMonthDateTime = New Date(intYear, (intMonth - 1) Mod 12 + 1, 1)
                 ' The month key has no "D" part. Items found under it are appended after all of
                 ' that month's day items.
-                cdoItems.Period =
+                appointmentItems.Period =
                      "Y" & Format(myMonthDateTime, "yy") & "M" & Format(myMonthDateTime, "MM")
 
-                If cdoItems.FindFirstAppointment() = 1 Then
+                If appointmentItems.FindFirstAppointment() = 1 Then
                     Do
-                        dtStartDateTime = modCalendar.ConvertFromUnixDate(CInt(cdoItems.StartTime))
-                        dtFinishDateTime = modCalendar.ConvertFromUnixDate(CInt(cdoItems.FinishTime))
+                        dtStartDateTime = modCalendar.ConvertFromUnixDate(CInt(appointmentItems.StartTime))
+                        dtFinishDateTime = modCalendar.ConvertFromUnixDate(CInt(appointmentItems.FinishTime))
 
-                        sAppointmentID = cdoItems.MessageID
+                        sAppointmentID = appointmentItems.MessageID
                         AppointmentCount = AppointmentCount + 1
                         ReDim Preserve dtAppointments(AppointmentCount - 1)
                         dtAppointments(AppointmentCount - 1).AppointmentID = sAppointmentID
@@ -218,8 +218,8 @@ Public Class WMCalendar
                             modTime.ApplyTimeZoneOffsetToDate(dtFinishDateTime, "", TimezoneOffset)
                         myAppointmentItem.MessageID = sAppointmentID
                         dtAppointments(AppointmentCount - 1).Description = myAppointmentItem.GetHeader("Subject")
-                        cdoItems.MessageID = ""
-                    Loop While cdoItems.FindNextAppointment() = 1
+                        appointmentItems.MessageID = ""
+                    Loop While appointmentItems.FindNextAppointment() = 1
                 End If
 
             Next
@@ -227,7 +227,7 @@ Public Class WMCalendar
         End If
 
         myAppointmentItem = Nothing
-        cdoItems = Nothing
+        appointmentItems = Nothing
         GetAppointmentsAppointments = 1
 
     End Function

@@ -337,16 +337,16 @@ Public Class WebSecurityTokenRepository
         End If
 
         ' delete the old cookie on the user host
-        Dim PresistentLoginCookieDelete As New HttpCookie("AuthenticationToken")
+        Dim PersistentLoginCookieDelete As New HttpCookie("AuthenticationToken")
 
         ' The browser drops a cookie of the same name sent with blank values and an expiry of now.
-        PresistentLoginCookieDelete.Values.Add("Username", "")
-        PresistentLoginCookieDelete.Values.Add("Postoffice", "")
-        PresistentLoginCookieDelete.Values.Add("Mailbox", "")
+        PersistentLoginCookieDelete.Values.Add("Username", "")
+        PersistentLoginCookieDelete.Values.Add("Postoffice", "")
+        PersistentLoginCookieDelete.Values.Add("Mailbox", "")
 
-        PresistentLoginCookieDelete.Expires = Date.Now
+        PersistentLoginCookieDelete.Expires = Date.Now
 
-        Context.Response.Cookies.Add(PresistentLoginCookieDelete)
+        Context.Response.Cookies.Add(PersistentLoginCookieDelete)
 
     End Sub
 

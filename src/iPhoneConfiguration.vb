@@ -257,7 +257,7 @@ Public Class iPhoneConfiguration
         End If
 
         'Check for postmaster mapping
-        Dim lpPostOffice As String = String.Empty
+        Dim strPostOffice As String = String.Empty
 
         Using address As New AddressMap
             address.SourceAddress = "[SMTP:" & EmailAddress & "]"
@@ -269,7 +269,7 @@ Public Class iPhoneConfiguration
             Dim retVal As Long = address.GetAddressMap
 
             If (retVal = 1) Then
-                lpPostOffice = address.Account
+                strPostOffice = address.Account
                 Dim m As String = address.Mailbox
 
                 If (m.Length > 0) Then
@@ -280,7 +280,7 @@ Public Class iPhoneConfiguration
                 End If
             Else
                 'No address mapping detected so use the domain as the postoffice
-                lpPostOffice = strDomain
+                strPostOffice = strDomain
             End If
         End Using
 
@@ -344,40 +344,40 @@ Public Class iPhoneConfiguration
 
         If Not String.IsNullOrEmpty(strPostOffice) Then
             'This domain is hosted here...
-            Dim autoDiscoveryConfigUri As New AutodiscoverCustomConfiguration(DomainName, strPostOffice, True)
+            Dim autoDiscoveryConfig As New AutodiscoverCustomConfiguration(DomainName, strPostOffice, True)
 
-            autoDiscoveryConfigUri.Load()
+            autoDiscoveryConfig.Load()
 
             If AutoDetectionEnabled Then
-                autoDiscoveryConfigUri.DetectSettings(ErrorMessage, False)
+                autoDiscoveryConfig.DetectSettings(ErrorMessage, False)
             ElseIf Not (ErrorMessage Is Nothing) Then
                 ErrorMessage = "AutoDetection has been disabled by the system administrator."
             End If
 
-            If autoDiscoveryConfigUri.Protocols.Count > 0 Then
+            If autoDiscoveryConfig.Protocols.Count > 0 Then
                 Dim name As New DirectoryInfo(String.Format("{0}\iPhoneConfig\Templates", modConfig.GetMailConfigDirectory("")))
                 Dim docTemplateFile As New FileInfo(String.Format("{0}\doc.txt", name.FullName))
                 Dim asTemplateFile As New FileInfo(String.Format("{0}\Mail\activesync\template.txt", name.FullName))
                 Dim imapTemplateFile As New FileInfo(String.Format("{0}\Mail\imap-dav\template.txt", name.FullName))
-                Dim strExchange, strIMAP, strSMTP, strCardDAV, strCalDAV As Protocol
+                Dim oExchange, oIMAP, oSMTP, oCardDAV, oCalDAV As Protocol
 
-                strExchange = Nothing
-                strIMAP = Nothing
-                strSMTP = Nothing
-                strCardDAV = Nothing
-                strCalDAV = Nothing
+                oExchange = Nothing
+                oIMAP = Nothing
+                oSMTP = Nothing
+                oCardDAV = Nothing
+                oCalDAV = Nothing
 
-                autoDiscoveryConfigUri.Protocols.TryGetValue("ActiveSync", strExchange)
-                autoDiscoveryConfigUri.Protocols.TryGetValue("IMAP", strIMAP)
-                autoDiscoveryConfigUri.Protocols.TryGetValue("SMTP", strSMTP)
-                autoDiscoveryConfigUri.Protocols.TryGetValue("CardDAV", strCardDAV)
-                autoDiscoveryConfigUri.Protocols.TryGetValue("CalDAV", strCalDAV)
+                autoDiscoveryConfig.Protocols.TryGetValue("ActiveSync", oExchange)
+                autoDiscoveryConfig.Protocols.TryGetValue("IMAP", oIMAP)
+                autoDiscoveryConfig.Protocols.TryGetValue("SMTP", oSMTP)
+                autoDiscoveryConfig.Protocols.TryGetValue("CardDAV", oCardDAV)
+                autoDiscoveryConfig.Protocols.TryGetValue("CalDAV", oCalDAV)
 
                 Dim strSupportedProtocols As String = String.Empty
 
-                If Not strExchange Is Nothing AndAlso asTemplateFile.Exists Then strSupportedProtocols &= File.ReadAllText(asTemplateFile.FullName)
+                If Not oExchange Is Nothing AndAlso asTemplateFile.Exists Then strSupportedProtocols &= File.ReadAllText(asTemplateFile.FullName)
 
-                If Not strIMAP Is Nothing AndAlso Not strSMTP Is Nothing AndAlso Not strCardDAV Is Nothing AndAlso Not strCalDAV Is Nothing AndAlso imapTemplateFile.Exists Then
+                If Not oIMAP Is Nothing AndAlso Not oSMTP Is Nothing AndAlso Not oCardDAV Is Nothing AndAlso Not oCalDAV Is Nothing AndAlso imapTemplateFile.Exists Then
                     strSupportedProtocols &= File.ReadAllText(imapTemplateFile.FullName)
                 End If
 
@@ -386,34 +386,34 @@ Public Class iPhoneConfiguration
 
                     strIniPlist = strIniPlist.Replace("{Protocols}", strSupportedProtocols)
 
-                    If Not strExchange Is Nothing Then
-                        strIniPlist = strIniPlist.Replace("{ActiveSyncHost}", strExchange.Host) _
-                                                 .Replace("{ActiveSyncPort}", strExchange.Port) _
-                                                 .Replace("{ActiveSyncUseSSL}", strExchange.UseSSL.ToString.ToLower())
+                    If Not oExchange Is Nothing Then
+                        strIniPlist = strIniPlist.Replace("{ActiveSyncHost}", oExchange.Host) _
+                                                 .Replace("{ActiveSyncPort}", oExchange.Port) _
+                                                 .Replace("{ActiveSyncUseSSL}", oExchange.UseSSL.ToString.ToLower())
                     End If
 
-                    If Not strIMAP Is Nothing Then
-                        strIniPlist = strIniPlist.Replace("{IMAPHost}", strIMAP.Host) _
-                                                 .Replace("{IMAPPort}", strIMAP.Port) _
-                                                 .Replace("{IMAPUseSSL}", strIMAP.UseSSL.ToString.ToLower())
+                    If Not oIMAP Is Nothing Then
+                        strIniPlist = strIniPlist.Replace("{IMAPHost}", oIMAP.Host) _
+                                                 .Replace("{IMAPPort}", oIMAP.Port) _
+                                                 .Replace("{IMAPUseSSL}", oIMAP.UseSSL.ToString.ToLower())
                     End If
 
-                    If Not strSMTP Is Nothing Then
-                        strIniPlist = strIniPlist.Replace("{SMTPHost}", strSMTP.Host) _
-                                                 .Replace("{SMTPPort}", strSMTP.Port) _
-                                                 .Replace("{SMTPUseSSL}", strSMTP.UseSSL.ToString.ToLower())
+                    If Not oSMTP Is Nothing Then
+                        strIniPlist = strIniPlist.Replace("{SMTPHost}", oSMTP.Host) _
+                                                 .Replace("{SMTPPort}", oSMTP.Port) _
+                                                 .Replace("{SMTPUseSSL}", oSMTP.UseSSL.ToString.ToLower())
                     End If
 
-                    If Not strCardDAV Is Nothing Then
-                        strIniPlist = strIniPlist.Replace("{CardDAVHost}", strCardDAV.Host) _
-                                                 .Replace("{CardDAVPort}", strCardDAV.Port) _
-                                                 .Replace("{CardDAVUseSSL}", strCardDAV.UseSSL.ToString.ToLower())
+                    If Not oCardDAV Is Nothing Then
+                        strIniPlist = strIniPlist.Replace("{CardDAVHost}", oCardDAV.Host) _
+                                                 .Replace("{CardDAVPort}", oCardDAV.Port) _
+                                                 .Replace("{CardDAVUseSSL}", oCardDAV.UseSSL.ToString.ToLower())
                     End If
 
-                    If Not strCalDAV Is Nothing Then
-                        strIniPlist = strIniPlist.Replace("{CalDAVHost}", strCalDAV.Host) _
-                                                 .Replace("{CalDAVPort}", strCalDAV.Port) _
-                                                 .Replace("{CalDAVUseSSL}", strCalDAV.UseSSL.ToString.ToLower())
+                    If Not oCalDAV Is Nothing Then
+                        strIniPlist = strIniPlist.Replace("{CalDAVHost}", oCalDAV.Host) _
+                                                 .Replace("{CalDAVPort}", oCalDAV.Port) _
+                                                 .Replace("{CalDAVUseSSL}", oCalDAV.UseSSL.ToString.ToLower())
                     End If
 
                     strIniPlist = strIniPlist.Replace("{Postoffice}", strPostOffice)

@@ -169,11 +169,11 @@ Public Module modCalendar
     Dim objStore As StoreItem
     Dim sStartDate As String
     Dim sEndDate As String
-    Dim sExistingStartDateIsoFormat As Date
+    Dim StartDate As Date
     Dim nLocalGMTOffset As Int64
     Dim bNotify As Boolean = False
     Dim sTimeZoneID As String = ""
-    Dim InteropTimeZoneInfo As InteropTimeZoneInfo
+    Dim oTimeZoneInfo As InteropTimeZoneInfo
     Dim sTZID As String
     Dim sTZMap As String
     Dim nYear As Int32
@@ -189,15 +189,15 @@ Public Module modCalendar
     nLocalGMTOffset = GMTOffset
 
     ' Determine the GMT offset based on the mailbox time zone.
-    InteropTimeZoneInfo = modTimeZone.GetTimeZonebyID(sTimeZoneID)
-    If InteropTimeZoneInfo IsNot Nothing Then
+    oTimeZoneInfo = modTimeZone.GetTimeZonebyID(sTimeZoneID)
+    If oTimeZoneInfo IsNot Nothing Then
       ' The mailbox time zone overrides the GMTOffset argument. The value is minutes added to
       ' local time to reach the stored time, so UTC+10 gives -600 and a 09:00 local start is
       ' stored as 23:00 on the previous day.
-      nLocalGMTOffset = (-1 * InteropTimeZoneInfo.GetUtcOffset(LocalStartTime, DateTimeKind.Utc).TotalMinutes)
+      nLocalGMTOffset = (-1 * oTimeZoneInfo.GetUtcOffset(LocalStartTime, DateTimeKind.Utc).TotalMinutes)
     End If
 
-    sExistingStartDateIsoFormat = LocalStartTime.AddMinutes(nLocalGMTOffset)
+    StartDate = LocalStartTime.AddMinutes(nLocalGMTOffset)
     FinishDate = LocalEndTime.AddMinutes(nLocalGMTOffset)
 
     objStore = New CylaTia.StoreItem
@@ -240,7 +240,7 @@ Public Module modCalendar
           objStore.SetProperty(AppointmentID, "PR_START_DATE", LocalStartTime)
           objStore.SetProperty(AppointmentID, "PR_END_DATE", LocalEndTime)
         Else
-          objStore.SetProperty(AppointmentID, "PR_START_DATE", sExistingStartDateIsoFormat)
+          objStore.SetProperty(AppointmentID, "PR_START_DATE", StartDate)
           objStore.SetProperty(AppointmentID, "PR_END_DATE", FinishDate)
         End If
 
@@ -248,14 +248,14 @@ Public Module modCalendar
         ' need to make sure that day is adjusted in the MAPI properties.
         If objStore.GetProperty(AppointmentID, "PR_BNP_IsRecurring") = "-1" Then
 
-          Dim sChangedStartDate As Date = New Date()
-          Dim sChangedRecurrenceStartDate As Date
+          Dim dtChangedStartDate As Date = New Date()
+          Dim dtChangedRecurrenceStartDate As Date
 
-          sChangedStartDate = sExistingStartDateIsoFormat.AddMinutes(-1 * nLocalGMTOffset)
+          dtChangedStartDate = StartDate.AddMinutes(-1 * nLocalGMTOffset)
           ' Midnight of the new local start day, converted with the same offset as the start time.
-          sChangedRecurrenceStartDate = New Date(sChangedStartDate.Year, sChangedStartDate.Month, sChangedStartDate.Day)
-          sChangedRecurrenceStartDate = sChangedRecurrenceStartDate.AddMinutes(nLocalGMTOffset)
-          objStore.SetProperty(AppointmentID, "PR_BNP_PatternStartDate", sChangedRecurrenceStartDate)
+          dtChangedRecurrenceStartDate = New Date(dtChangedStartDate.Year, dtChangedStartDate.Month, dtChangedStartDate.Day)
+          dtChangedRecurrenceStartDate = dtChangedRecurrenceStartDate.AddMinutes(nLocalGMTOffset)
+          objStore.SetProperty(AppointmentID, "PR_BNP_PatternStartDate", dtChangedRecurrenceStartDate)
 
 
           If Not IsAllDayEvent Then
@@ -266,7 +266,7 @@ Public Module modCalendar
               ' the new start with the offset. Keep the pair and its order together so a start
               ' that crosses midnight in UTC shifts the mask consistently.
               nDOWMask = AppointmentItems.AdjustDOWMask(nDOWMask, dtExistingStartDate, (-1) * nLocalGMTOffset)
-              nDOWMask = AppointmentItems.AdjustDOWMask(nDOWMask, sChangedStartDate, nLocalGMTOffset)
+              nDOWMask = AppointmentItems.AdjustDOWMask(nDOWMask, dtChangedStartDate, nLocalGMTOffset)
               objStore.SetProperty(AppointmentID, "PR_BNP_RecurrenceDayOfWeekMask", nDOWMask)
             Catch ex As Exception
             End Try
@@ -280,7 +280,7 @@ Public Module modCalendar
               ' A missing or unreadable property leaves nDayOfMonth at 0, which skips this
               ' adjustment.
               nDayOfMonth = AppointmentItems.AdjustRecurrenceDayOfMonth(nDayOfMonth, dtExistingStartDate, (-1) * nLocalGMTOffset)
-              nDayOfMonth = AppointmentItems.AdjustRecurrenceDayOfMonth(nDayOfMonth, sChangedStartDate, nLocalGMTOffset)
+              nDayOfMonth = AppointmentItems.AdjustRecurrenceDayOfMonth(nDayOfMonth, dtChangedStartDate, nLocalGMTOffset)
               objStore.SetProperty(AppointmentID, "PR_BNP_RecurrenceDayOfMonth", nDayOfMonth)
             End If
 
@@ -295,7 +295,7 @@ Public Module modCalendar
                 ' This uses nDayOfMonth after the adjustment above, so the day-of-month step must
                 ' run first.
                 nMonthOfYear = AppointmentItems.AdjustRecurrenceMonthOfYear(nMonthOfYear, nDayOfMonth, dtExistingStartDate, (-1) * nLocalGMTOffset)
-                nMonthOfYear = AppointmentItems.AdjustRecurrenceMonthOfYear(nMonthOfYear, nDayOfMonth, sChangedStartDate, nLocalGMTOffset)
+                nMonthOfYear = AppointmentItems.AdjustRecurrenceMonthOfYear(nMonthOfYear, nDayOfMonth, dtChangedStartDate, nLocalGMTOffset)
               End If
 
               objStore.SetProperty(AppointmentID, "PR_BNP_RecurrenceMonthOfYear", nMonthOfYear)
@@ -318,7 +318,7 @@ Public Module modCalendar
 
         ' When the zone resolves, these values are replaced below by VALUE=DATE dates.
         If IsAllDayEvent Then
-          sStartDate = GetVCalTimeString(sExistingStartDateIsoFormat, True, "Z")
+          sStartDate = GetVCalTimeString(StartDate, True, "Z")
           sEndDate = GetVCalTimeString(FinishDate, True, "Z")
         End If
 
@@ -348,7 +348,7 @@ Public Module modCalendar
             sBNPvCalendar = Appointments.AppointmentItem.ReplaceVCALTimezoneValue(sBNPvCalendar, sTZMap)
           End If
         Else
-          sStartDate = GetVCalTimeString(sExistingStartDateIsoFormat, True, "Z")
+          sStartDate = GetVCalTimeString(StartDate, True, "Z")
           sEndDate = GetVCalTimeString(FinishDate, True, "Z")
         End If
 

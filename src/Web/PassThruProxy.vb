@@ -50,7 +50,7 @@ Public Class PassThruProxy
     ''' Registry values are cached in shared fields and read once per application domain; "" and -1
     ''' mean not yet read, so a registry value equal to those is read again on every call.
     ''' </summary>
-    Private Shared _GetXMPPServiceURL As String = ""
+    Private Shared _XMPPServiceURL As String = ""
     Private Shared _XMPPServiceURLStatus As Integer = -1
     Private Shared _XMPPProxyThreadModel As Integer = -1
 
@@ -78,11 +78,11 @@ Public Class PassThruProxy
     End Class
 
     Public Shared Function GetXMPPServiceURL() As String
-        If String.IsNullOrEmpty(_GetXMPPServiceURL) = True Then
-            _GetXMPPServiceURL = CylaTia.Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\XMPP", "ServiceURL", "http://localhost:8801/http-bind", "")
+        If String.IsNullOrEmpty(_XMPPServiceURL) = True Then
+            _XMPPServiceURL = CylaTia.Administration.RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia\Services\XMPP", "ServiceURL", "http://localhost:8801/http-bind", "")
         End If
 
-        Return _GetXMPPServiceURL
+        Return _XMPPServiceURL
     End Function
 
     Public Shared Function XMPPServiceURLStatus() As Integer
@@ -114,7 +114,7 @@ Public Class PassThruProxy
     End Function
 
     Public Shared Function GetTargetURLMapping(oRequest As HttpRequest, ByVal sTargetURI As String, Optional ByVal sBaseCriteria As String = "http-bind") As String
-        Dim ls As String = ""
+        Dim sTargetURL As String = ""
         Dim sReqPath As String = oRequest.Url.AbsolutePath
         Dim lsPathAndQuery As String
 
@@ -146,11 +146,11 @@ Public Class PassThruProxy
 
                 ' Only scheme, host and port come from the target; its path is dropped and the
                 ' request's own path and query follow. A default port is left out.
-                ls = u.Scheme & Uri.SchemeDelimiter & u.Host & If(u.IsDefaultPort = True, "", ":" & u.Port) & lsPathAndQuery
+                sTargetURL = u.Scheme & Uri.SchemeDelimiter & u.Host & If(u.IsDefaultPort = True, "", ":" & u.Port) & lsPathAndQuery
             End If
         End If
 
-        GetTargetURLMapping = ls
+        GetTargetURLMapping = sTargetURL
     End Function
 
     Public Shared Function PrepareRequest(ByRef ProxyRequest As HttpWebRequest, ByRef oRequest As HttpRequest, Optional Credentials As NetworkCredential = Nothing) As Boolean

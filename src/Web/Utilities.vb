@@ -136,7 +136,7 @@ Public Class Utilities
     Public Function UploadItem(ByRef oFileUploader As System.Web.UI.HtmlControls.HtmlInputFile, ByVal Postoffice As String, ByVal UserName As String, ByVal Password As String, ByVal RelativeFolderPath As String, ByVal MessageID As String) As Boolean
 
         ' This subroutine uploads a message item
-        Dim FailedFilename As String
+        Dim MAIFileName As String
         Dim RootPath As String = Common.GetPostofficeRoot(Postoffice)
 
         Dim Msg = New CylaTia.Messages.MailMessage With {
@@ -155,11 +155,11 @@ Public Class Utilities
             }
             Dim StoreFolders As New Store.StoreFolders()
             oFileUpload.Path = StoreFolders.GetPhysicalPath(RelativeFolderPath, UserName, Postoffice)
-            FailedFilename = ""
-            If (oFileUpload.FileSave(oFileUploader, oFileUpload, FailedFilename)) Then
+            MAIFileName = ""
+            If (oFileUpload.FileSave(oFileUploader, oFileUpload, MAIFileName)) Then
                 ' The index cache is updated only after a successful save, under the name held in
-                ' FailedFilename once FileSave returns.
-                Store.UpdateIndexCache(Postoffice, UserName, Password, RelativeFolderPath, "ITEM-ADD", FailedFilename, "", "WEBMAIL")
+                ' MAIFileName once FileSave returns.
+                Store.UpdateIndexCache(Postoffice, UserName, Password, RelativeFolderPath, "ITEM-ADD", MAIFileName, "", "WEBMAIL")
                 Return True
             End If
         End If

@@ -549,11 +549,11 @@ Public Module Configuration
 
   Function GetLongFilename(ByVal sShortName As String) As String
     Dim iSlashPos As Short
-    Dim dum3 As String
+    Dim sLongName As String
     Dim sDirectory As String
 
     sDirectory = ""
-    dum3 = ""
+    sLongName = ""
     sShortName = sShortName & "\"
     ' Starts at position 4 to step over a drive root such as "C:\". The trailing backslash added
     ' above makes the last name get looked up too.
@@ -561,14 +561,14 @@ Public Module Configuration
     Do While iSlashPos
       ' Each prefix, e.g. "C:\PROGRA~1", gives the long name of its last part. Any part not found
       ' makes the whole result empty.
-      dum3 = Dir(Left(sShortName, iSlashPos - 1), FileAttribute.Hidden Or _
+      sLongName = Dir(Left(sShortName, iSlashPos - 1), FileAttribute.Hidden Or _
       FileAttribute.System Or _
       FileAttribute.Directory)
-      If dum3 = "" Then
+      If sLongName = "" Then
         GetLongFilename = ""
         Exit Function
       End If
-      sDirectory = sDirectory & "\" & dum3
+      sDirectory = sDirectory & "\" & sLongName
       iSlashPos = InStr(iSlashPos + 1, sShortName, "\")
     Loop
     ' Example: "C:\PROGRA~1\X" becomes "C:" & "\Program Files" & "\X".

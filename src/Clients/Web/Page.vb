@@ -285,7 +285,7 @@ Public Class Page
             End If
         ElseIf (Me.ValidSecurityTokenProvided()) Then
             ' Look for a security token (Usually means the guy is returning with a current token)    
-            'The token itself validates the account, so set this to true.
+            'The token itself validates the account, so the credentials check is left out.
             PerformCredentialCheck = False
             aResult = Authenticate(PersistentLoginCookie("Username"), "", PerformCredentialCheck, Key)
 
