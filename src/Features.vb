@@ -115,7 +115,7 @@ Public Class Features
 
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "AvailableLanguages", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "AvailableLanguages", 0, 0)
 
         If (File.Exists(Path & "\LANGUAGES.TAB")) Then
             On Error Resume Next
@@ -159,7 +159,7 @@ Public Class Features
         Else
             AvailableLanguages = ""
         End If
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "AvailableLanguages", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "AvailableLanguages", 0, 0)
         Exit Function
 errorh:
         LogAction("11", "ERROR", "SYSTEM", "NONE", "AvailableLanguages:: (" & Err.Number & ") " & Err.Description, 0, 0)
@@ -274,7 +274,7 @@ errorh:
 
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "AvailableSkins", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "AvailableSkins", 0, 0)
 
         ' defaults
         sOut = ""
@@ -313,7 +313,7 @@ errorh:
         End If
 
         AvailableSkins = sOut
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "AvailableSkins", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "AvailableSkins", 0, 0)
         Exit Function
 
 errorh:
@@ -337,7 +337,7 @@ errorh:
             osetting = New SystemOption
             Using osetting
 
-                Call LogAction("12", "START", "SYSTEM", "NONE", "GetAccountFeatureStatus", 0, 0)
+                Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "GetAccountFeatureStatus", 0, 0)
 
                 osetting.Scope = 1
                 osetting.Query = sAccount
@@ -352,7 +352,7 @@ errorh:
                     GetAccountFeatureStatus = False
                 End If
 
-                Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "GetAccountFeatureStatus", 0, 0)
+                Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "GetAccountFeatureStatus", 0, 0)
 
             End Using ' osetting
 
@@ -378,7 +378,7 @@ errorh:
             Dim bStatus As Boolean = False
 
             Try
-                LogAction("12", "START", "SYSTEM", "NONE", "HasAccessToService", 0, 0)
+                LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "HasAccessToService", 0, 0)
 
                 'Validate postoffice-webmail
                 objSystem.Scope = 1
@@ -471,7 +471,7 @@ errorh:
 
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "GetSiteSkinName", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "GetSiteSkinName", 0, 0)
 
         If Len(SiteName) = 0 Then
             Return ""
@@ -512,7 +512,7 @@ errorh:
             ste = Nothing
         End If
 
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "GetSiteSkinName", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "GetSiteSkinName", 0, 0)
 
         Exit Function
 errorh:
@@ -536,7 +536,7 @@ errorh:
         Dim sLanguage As String = ""
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "GetSiteLanguage", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "GetSiteLanguage", 0, 0)
 
         If Len(SiteName) = 0 Then
             Return ""
@@ -583,7 +583,7 @@ errorh:
             GetSiteLanguage = sLanguage
         End If
 
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "GetSiteLanguage", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "GetSiteLanguage", 0, 0)
 
         Exit Function
 errorh:
@@ -612,7 +612,7 @@ errorh:
 
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "GetSiteBaseName", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "GetSiteBaseName", 0, 0)
 
         ' An empty site name returns "" rather than a default base.
         If Len(SiteName) = 0 Then
@@ -651,7 +651,7 @@ errorh:
             ste = Nothing
         End If
 
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "GetSiteBaseName", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "GetSiteBaseName", 0, 0)
 
         Return sTmpBase
 
@@ -672,7 +672,7 @@ errorh:
 
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "GetSitePostoffice", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "GetSitePostoffice", 0, 0)
 
         If Len(SiteName) = 0 Then
             Return ""
@@ -697,7 +697,7 @@ errorh:
             ste = Nothing
         End If
 
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "GetSitePostoffice", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "GetSitePostoffice", 0, 0)
 
         Return sTmpPO
 
@@ -716,7 +716,7 @@ errorh:
 
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "GetDataElement", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "GetDataElement", 0, 0)
 
         GetDataElement = ""
         sFileName = Common.GetMailConfigDirectory("") & "\" & sModule & ".TAB"
@@ -738,7 +738,7 @@ errorh:
             ste = Nothing
         End If
 
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "GetDataElement", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "GetDataElement", 0, 0)
 
         Exit Function
 errorh:
@@ -752,7 +752,7 @@ errorh:
         ' Retrieve WebMail service status
 
         Try
-            LogAction("12", "START", "SYSTEM", "NONE", "GetServiceStatus", 0, 0)
+            LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "GetServiceStatus", 0, 0)
 
             ' Check account first
             Using osetting As New SystemOption()
@@ -808,7 +808,7 @@ errorh:
 
             End Using
 
-            LogAction("12", "COMPLETED", "SYSTEM", "NONE", "GetServiceStatus", 0, 0)
+            LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "GetServiceStatus", 0, 0)
 
         Catch ex As Exception
             LogAction("11", "ERROR", "SYSTEM", "NONE", "GetServiceStatus:: (" & Err.Number & ") " & Err.Description, 0, 0)
@@ -821,7 +821,7 @@ errorh:
 
         On Error GoTo errorh
 
-        Call LogAction("12", "START", "SYSTEM", "NONE", "RemovePortFromSiteName", 0, 0)
+        Call LogAction(LogEntryType.Information, "START", "SYSTEM", "NONE", "RemovePortFromSiteName", 0, 0)
 
         Dim lPort As Long
         Dim sSiteName As String
@@ -839,7 +839,7 @@ errorh:
         RemovePortFromSiteName = sSiteName
 
 
-        Call LogAction("12", "COMPLETED", "SYSTEM", "NONE", "RemovePortFromSiteName", 0, 0)
+        Call LogAction(LogEntryType.Information, "COMPLETED", "SYSTEM", "NONE", "RemovePortFromSiteName", 0, 0)
         Exit Function
 errorh:
         LogAction("11", "ERROR", "SYSTEM", "NONE", "RemovePortFromSiteName:: (" & Err.Number & ") " & Err.Description, 0, 0)

@@ -325,10 +325,10 @@ Public Class PassThruProxy
                         If wex.Response IsNot Nothing Then wex.Response.Close()
                         If wex.Status = WebExceptionStatus.ConnectFailure Then
                             oCtx.Context.Response.StatusDescription = "503 Gateway Timeout"
-                            oCtx.Context.Response.StatusCode = 503
+                            oCtx.Context.Response.StatusCode = HttpStatusCode.ServiceUnavailable
                         ElseIf wex.Status = WebExceptionStatus.ProtocolError Then
                             oCtx.Context.Response.StatusDescription = "403 Forbidden"
-                            oCtx.Context.Response.StatusCode = 403
+                            oCtx.Context.Response.StatusCode = HttpStatusCode.Forbidden
                         Else
                             oCtx.Context.Response.StatusCode = HttpStatusCode.InternalServerError
                             oCtx.Context.Response.StatusDescription = wex.Status.ToString()
@@ -368,10 +368,10 @@ Public Class PassThruProxy
                 If wex.Response IsNot Nothing Then wex.Response.Close()
                 If wex.Status = WebExceptionStatus.ConnectFailure Then
                     oResponse.StatusDescription = "503 Gateway Timeout"
-                    oResponse.StatusCode = 503
+                    oResponse.StatusCode = HttpStatusCode.ServiceUnavailable
                 ElseIf wex.Status = WebExceptionStatus.ProtocolError Then
                     oResponse.StatusDescription = "403 Forbidden"
-                    oResponse.StatusCode = 403
+                    oResponse.StatusCode = HttpStatusCode.Forbidden
                 Else
                     oResponse.StatusCode = HttpStatusCode.InternalServerError
                     oResponse.StatusDescription = wex.Status.ToString()

@@ -26,7 +26,7 @@ Public Class MEDAVHandler
 
     Sub ForbiddenResponse(oResponse As HttpResponse)
 
-        oResponse.StatusCode = 403
+        oResponse.StatusCode = System.Net.HttpStatusCode.Forbidden
         oResponse.StatusDescription = "Forbidden"
 
     End Sub
