@@ -3,8 +3,8 @@ Imports CylaTia.Web
 Imports CylaTia.Web.IIS
 Imports System.Web
 
-' J30 MEDAVHandler and J31 PassThruProxy: through the running site and the chat service stand-in,
-' then their rules with real requests in this process.
+' The chat relay, MEDAVHandler and PassThruProxy: through the running site and the chat service
+' stand-in, then their rules with real requests in this process.
 <Collection("Site")>
 Public Class ChatRelayTests
     Private ReadOnly oSite As SiteFixture

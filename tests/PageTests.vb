@@ -2,7 +2,8 @@ Imports System.Web
 Imports CylaTia.Administration
 Imports CylaTia.Clients.Web
 
-' J3, J4 and J5 on a real page with a real request and session, and the token repository's rules.
+' Page sign-in, persistent login tokens and page user settings on a real page with a real request
+' and session, and the token repository's rules.
 Public Class PageTests
     Private ReadOnly sConfig As String = SampleInstallation.Fresh()
     Private ReadOnly sMailboxDir As String = Path.Combine(sConfig, "Postoffices", "ExamplePO", "mailboxes", "jo")

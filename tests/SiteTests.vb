@@ -1,7 +1,8 @@
 Imports System.Net
 Imports System.Net.Http
 
-' J3 and J4 through the running site: Default.aspx (a MobilePage) and its sign-in.
+' Page sign-in and persistent login tokens through the running site: Default.aspx (a MobilePage)
+' and its sign-in.
 <Collection("Site")>
 Public Class SiteTests
     Private ReadOnly oSite As SiteFixture
